@@ -105,7 +105,7 @@ Partial Public Class GFSBLL
             If Not responsestring = "" Then
                 ' This overload also receives the deserialized request table, while
                 ' GetForgotUsername calls the check with the parameter array and names only.
-                Dim validds As DataSet = Checkvalidadmin_imei(paramvalAry, paramtext, dt)
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
 
                     ' The KMR_Slno is passed through Decode here, unlike the NAV and fund-list
@@ -172,7 +172,7 @@ Partial Public Class GFSBLL
             dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
 
             If Not responsestring = "" Then
-                Dim validds As DataSet = Checkvalidadmin_imei(paramvalAry, paramtext, dt)
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
 
                     encDataset = obj.Get_NAVGraph(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("Scheme").ToString())), CStr(obj1.Decode(dt.Rows(0)("Plan").ToString())), CStr(obj1.Decode(dt.Rows(0)("flag").ToString())))
@@ -232,7 +232,7 @@ Partial Public Class GFSBLL
             dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
 
             If Not responsestring = "" Then
-                Dim validds As DataSet = Checkvalidadmin_imei(paramvalAry, paramtext, dt)
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
                     If Not responsestring = "" Then
                         ' The first row of the request body must carry encoded Fund and PAN
@@ -285,7 +285,7 @@ Partial Public Class GFSBLL
             dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
 
             If Not responsestring = "" Then
-                Dim validds As DataSet = Checkvalidadmin_imei(paramvalAry, paramtext, dt)
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
                     If Not responsestring = "" Then
                         encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())))

@@ -1,0 +1,59 @@
+Imports System.Net
+Imports Xunit
+
+''' <summary>
+''' Jobs 1-6 of ../shared/JOBS.md, which need no database, through the started service.
+''' </summary>
+Public Class HostTests
+    <Fact>
+    Public Sub AddByGetAnswersTheSum()
+        Using client As New WebClient
+            Assert.Contains(">5</int>", client.DownloadString(Url & "/Add?i=2&j=3"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AddByPostAnswersTheSumOfThree()
+        Assert.Contains(">9</int>", Send("Add", "i=2&j=3&k=4", "{}"))
+    End Sub
+
+    <Fact>
+    Public Sub TestdataReadsATwoFieldBody()
+        Assert.Equal("0", Send("Testdata", "i=1&j=2&k=3", "{""ver"":""1"",""ver1"":""2""}"))
+    End Sub
+
+    <Fact>
+    Public Sub TestmailMailsTheTestString()
+        Dim teststr = Guid.NewGuid().ToString("N")
+        Dim body = "{""mailid"":""tester@example.com"",""teststr"":""" & teststr & """}"
+        Assert.Equal("""done""", Send("Testmail", "mailid=x&teststr=x", body))
+        Assert.NotNull(MailTo("tester@example.com", teststr))
+    End Sub
+
+    <Fact>
+    Public Sub PageOpens()
+        Using client As New WebClient
+            client.DownloadString(Url.Replace("IGFSSmartService.svc", "513_T.aspx"))
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("Adminpassword", "wrong", "101")>
+    <InlineData("Adminpassword", "", "103")>
+    <InlineData("IMEI", "", "104")>
+    <InlineData("OS", "", "104")>
+    <InlineData("APKVer", "", "104")>
+    Public Sub TypedLoginChecksTheAdminAndTheDevice(ByVal field As String, ByVal value As String, ByVal expected As String)
+        Dim request = Fields("username", "nobody", "password", "x", "ReqBy", "I", "LoginMode", "P", "Token", "t")
+        request(field) = value
+        Assert.Equal(expected, ErrorCode(PostTyped("SYVELIN_Login", request)))
+    End Sub
+
+    <Theory>
+    <InlineData("wrong", "101")>
+    <InlineData("", "103")>
+    Public Sub BodyLoginChecksTheAdmin(ByVal password As String, ByVal expected As String)
+        Dim request = Fields("Adminpassword", password, "username", "nobody", "password", "x", "ReqBy", "I", "LoginMode", "P", "Token", "t")
+        Assert.Equal(expected, ErrorCode(Post("SYVELIN_Login1", request)))
+    End Sub
+End Class
