@@ -10,16 +10,40 @@ if [ -s "$RUN_DIR/pids" ]; then
 fi
 mkdir -p "$RUN_DIR/nginx"
 
-dotnet build "$ROOT/src/LorveRix.vbproj" --nologo -v q
+for project in src/LorveRix.vbproj stubs/Cdo/Cdo.vbproj stubs/SqlServer/SqlServer.vbproj; do
+  dotnet build "$ROOT/$project" --nologo -v q
+done
 
+# Tamper-proof string as GFSBLL.TamperProofStringDecode reads it: base64 of the value, "-",
+# base64 of the value's MACTripleDES (key MD5 of the key, zero padding, zero IV).
+tamper_proof() {
+  local key=$1 value=$2 n pad
+  n=$(printf %s "$value" | wc -c)
+  pad=$(( (8 - n % 8) % 8 ))
+  printf '%s-%s' "$(printf %s "$value" | base64 -w0)" \
+    "$( { printf %s "$value"; head -c "$pad" /dev/zero; } |
+        openssl enc -des-ede-cbc -K "$(printf %s "$key" | md5sum | cut -c1-32)" -iv 0000000000000000 -nopad |
+        tail -c 8 | base64 -w0)"
+}
+
+# Web.config reads Local.config over its own appSettings: the SMTP server, and the SQL Server
+# stand-in under each connection key the code reads (the fund code, and the two databases of
+# redemptions and switches).
+connection=$(tamper_proof KBCONSTR "Data Source=127.0.0.1,$SQL_PORT;Initial Catalog=LorveRix;User ID=lorverix;Password=lorverix;Encrypt=false;Enlist=false")
 cat > "$ROOT/src/Local.config" <<EOF
 <appSettings>
   <add key="Server" value="127.0.0.1" />
   <add key="smtpserverport" value="$SMTP_PORT" />
+  <add key="MFS" value="$connection" />
+  <add key="KBOLTDBASIAUAT" value="$connection" />
+  <add key="KBOLTDBASIA_UAT" value="$connection" />
 </appSettings>
 EOF
 
 started() { echo "$1" >> "$RUN_DIR/pids"; }
+
+mono "$ROOT/stubs/SqlServer/bin/SqlServer.exe" "$SQL_PORT" "$ROOT/stubs/SqlServer/Seed.xml" > "$SQL_LOG" 2>&1 &
+started $!
 
 /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$MAIL_DIR" \
   > "$RUN_DIR/smtp.log" 2>&1 &
@@ -58,7 +82,7 @@ started $!
 for _ in $(seq 1 120); do
   if curl -sf "$SERVICE_URL/Add?i=1&j=1" 2>/dev/null | grep -q '>2<'; then
     echo "LorveRix is up: $SERVICE_URL"
-    echo "Mail lands in $MAIL_DIR/new"
+    echo "Mail lands in $MAIL_DIR/new; the SQL Server stand-in logs to $SQL_LOG"
     exit 0
   fi
   sleep 1
