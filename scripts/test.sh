@@ -5,6 +5,6 @@ source "$(dirname "$0")/settings.sh"
 "$ROOT/scripts/start.sh"
 trap '"$ROOT/scripts/stop.sh"' EXIT
 dotnet build "$ROOT/tests/LorveRix.Tests.vbproj" --nologo -v q
-export SERVICE_URL MAIL_DIR
+export SERVICE_URL MAIL_DIR SQL_LOG
 mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
   "$ROOT/tests/bin/LorveRix.Tests.dll" -parallel none

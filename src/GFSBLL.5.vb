@@ -122,8 +122,8 @@ Partial Public Class GFSBLL
         End Try
     End Function
     ''' <summary>
-    ''' Expects Fund, UserId, Mobile and PIN in the first row, each decoded before use. Logging,
-    ''' rights check and error handling follow BDeassociate.
+    ''' Expects Fund, PAN and UserId in the first row, each decoded before use. Logging, rights
+    ''' check and error handling follow BDeassociate.
     ''' </summary>
     Public Function BGetPrimaryNRIC(ByVal paramstr As String, ByVal paramvalAry As String(), ByVal paramtext As String) As String
         Try
@@ -137,7 +137,7 @@ Partial Public Class GFSBLL
                 Dim dsAdmincheck As DataSet
                 dsAdmincheck = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtAry)
                 If dsAdmincheck.Tables(0).Rows(0).Item("Error_Code").ToString() = "500" And dsAdmincheck.Tables(0).Rows(0).Item("Error_Message").ToString() = "Sucess" Then
-                    encDataset = obj.fn_FolioByMobile(dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, obj1.Decode(dtAry.Rows(0).Item("Fund").ToString), obj1.Decode(dtAry.Rows(0).Item("UserId").ToString), obj1.Decode(dtAry.Rows(0).Item("Mobile").ToString), obj1.Decode(dtAry.Rows(0).Item("PIN").ToString))
+                    encDataset = obj.fn_GetPrimaryNRIC(dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, obj1.Decode(dtAry.Rows(0).Item("Fund").ToString), obj1.Decode(dtAry.Rows(0).Item("PAN").ToString), obj1.Decode(dtAry.Rows(0).Item("UserId").ToString))
                     If encDataset.Tables(0).Rows(0).Item("Error_Code").ToString() = "0" Then
                         serialize = New JavaScriptSerializer
                         response = serialize.Serialize(ToDictionary(encDataset))

@@ -87,9 +87,7 @@ Public Class SYVELINSmartService
         Return obj.GetNAVGraph(jsonstr, strarr, strParams)
     End Function
     Public Function InvestorRegistration(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Fname As String, ByVal Lname As String, ByVal Mailid As String, ByVal Hintques As String, ByVal Hintans As String, ByVal Dob As String, ByVal Mobile As String, ByVal PAN As String, ByVal UserID As String, ByVal Passwd As String, ByVal Pin As String, ByVal Encflag As String, ByVal Dtdata As String, ByVal Cookie As String, ByVal Logindt As String, ByVal Lstlogindt As String, ByVal Pwdflag As String, ByVal Remarks As String, ByVal Errno As String) As String Implements IGFSSmartService.InvestorRegistration
-        ' Names here are separated by a comma and a space, and Split(",") keeps whatever follows
-        ' each comma as part of the next name.
-        Dim strParams As String = "Adminusername, Adminpassword, IMEI, OS, APKVer, Fund, Fname, Lname, Mailid, Hintques, Hintans, Dob, Mobile, PAN, UserID, Passwd, Pin, Encflag, Dtdata, Cookie, Logindt, Lstlogindt, Pwdflag, Remarks, Errno"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Fname,Lname,Mailid,Hintques,Hintans,Dob,Mobile,PAN,UserID,Passwd,Pin,Encflag,Dtdata,Cookie,Logindt,Lstlogindt,Pwdflag,Remarks,Errno"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"

@@ -15,7 +15,7 @@ Public Class AccountTests
     End Function
 
     ' Signs up a new user with its own mail address and answers its user id.
-    Private Shared Function SignUp(ByVal password As String) As String
+    Friend Shared Function SignUp(ByVal password As String) As String
         Dim id = "u" & Guid.NewGuid().ToString("N").Substring(0, 10)
         Dim result = Post("RegisterUser_Signup", SignUpFields(id, password))
         Assert.Equal("0", ErrorCode(result))

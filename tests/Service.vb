@@ -15,6 +15,7 @@ Imports Newtonsoft.Json.Linq
 Public Module Service
     Public ReadOnly Url As String = If(Environment.GetEnvironmentVariable("SERVICE_URL"), "http://127.0.0.1:8471/IGFSSmartService.svc")
     Public ReadOnly MailDir As String = If(Environment.GetEnvironmentVariable("MAIL_DIR"), "../.run/mail")
+    Public ReadOnly SqlLog As String = If(Environment.GetEnvironmentVariable("SQL_LOG"), "../.run/sqlserver.log")
     ' The admin credentials of the local deployment (src/Web.config, README).
     Public Const AdminUser As String = "mobileadmin"
     Public Const AdminPassword As String = "LocalAdmin2026"
@@ -72,8 +73,16 @@ Public Module Service
         Return JObject.Parse(JToken.Parse(answer).Value(Of String)())
     End Function
 
+    ' The first table: Dtinformation, or Table where GetData leaves the tables unnamed.
     Public Function ErrorCode(ByVal result As JObject) As String
-        Return result("Dtinformation")(0)("Error_Code").ToString()
+        Return result.Properties().First().Value(0)("Error_Code").ToString()
+    End Function
+
+    ''' <summary>
+    ''' The values of one column of the data table, the second table whatever its name.
+    ''' </summary>
+    Public Function Column(ByVal result As JObject, ByVal name As String) As List(Of String)
+        Return CType(result.Properties().ElementAt(1).Value, JArray).Select(Function(row) row(name).ToString()).ToList()
     End Function
 
     ''' <summary>

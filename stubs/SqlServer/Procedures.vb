@@ -12,7 +12,19 @@ Public Module Procedures
         {"Smartservice_ForgotUsernameVer13_V17", AddressOf ForgotUsername},
         {"mobileapp_ForgotUsername", AddressOf ForgotUsername},
         {"mobileapp_Forgotuiddetails", AddressOf ForgotUserIdDetails},
-        {"mobileapp_checkemail", AddressOf CheckEmail}
+        {"mobileapp_checkemail", AddressOf CheckEmail},
+        {"mobileapp_funds", AddressOf FundsByPan},
+        {"ktrack_PrimaryPAN_V17", AddressOf UpdatePrimaryPan},
+        {"mobileapp_Primary_NRIC", AddressOf PrimaryNric},
+        {"mobileapp_TrxnhisData", AddressOf TransactionHistory},
+        {"mobileapp_navgraph", AddressOf NavGraph},
+        {"mobileapp_GetAssetClass", AddressOf AssetClasses},
+        {"mobileapp_master", AddressOf SchemesOnOffer},
+        {"mobileapp_calculation_absolute_xirr", AddressOf PortfolioReturns},
+        {"mobile_GetInvpin", AddressOf IssueLinkingPin},
+        {"mobileapp_AssociateFolio", AddressOf AssociateFolios},
+        {"MOBILEAPP_DeAssociateFolio", AddressOf DeassociateFolio},
+        {"MOBILEAPP_Smartservice_foliowithmobile", AddressOf FoliosByMobile}
     }
 
     Public Function Run(ByVal name As String, ByVal p As Params) As List(Of DataTable)
@@ -128,6 +140,202 @@ Public Module Procedures
         Dim flag = Table("Flg")
         flag.Rows.Add(If(found, "Y", "N"))
         Return Answer(If(found, Status(0, "Success"), Status(1, "The email and NRIC do not belong to one investor")), flag)
+    End Function
+#End Region
+#Region "Folios and portfolio"
+    ' A holding is a folio's units in one scheme, plan and option: the sum of its transactions.
+    Private Class Holding
+        Public Fund, Folio, Scheme, Plan, [Option] As String
+        Public Units As Double
+        Public Transactions As List(Of DataRow)
+    End Class
+
+    Private Function Holdings(ByVal match As Func(Of DataRow, Boolean)) As List(Of Holding)
+        Return Rows("Transactions", match).
+            GroupBy(Function(t) String.Join("|", t("Fund"), t("Folio"), t("Scheme"), t("Plan"), t("Option")).ToUpperInvariant()).
+            Select(Function(g) New Holding With {.Fund = CStr(g.First()("Fund")), .Folio = CStr(g.First()("Folio")), .Scheme = CStr(g.First()("Scheme")),
+                                                 .Plan = CStr(g.First()("Plan")), .Option = CStr(g.First()("Option")),
+                                                 .Units = g.Sum(Function(t) Number(t("Units"))), .Transactions = g.ToList()}).ToList()
+    End Function
+
+    Private Function FindScheme(ByVal fund As String, ByVal scheme As String, ByVal plan As String) As DataRow
+        Return Rows("Schemes", Function(s) Same(s("Fund"), fund) AndAlso Same(s("Scheme"), scheme) AndAlso Same(s("Plan"), plan)).FirstOrDefault()
+    End Function
+
+    Private Function Navs(ByVal fund As String, ByVal scheme As String, ByVal plan As String) As List(Of DataRow)
+        Return Rows("Navs", Function(n) Same(n("Fund"), fund) AndAlso Same(n("Scheme"), scheme) AndAlso Same(n("Plan"), plan)).
+            OrderBy(Function(n) Day(n("NavDate"))).ToList()
+    End Function
+
+    ' The first day of the period a flag names (1M, 6M, 1Y, 3Y, ...) that ends on the last day;
+    ' Nothing for a flag that names none.
+    Private Function PeriodStart(ByVal flag As String, ByVal last As Date) As Date?
+        Dim count As Integer
+        If flag.Length < 2 OrElse Not Integer.TryParse(flag.Substring(0, flag.Length - 1), count) OrElse count <= 0 Then Return Nothing
+        Select Case Char.ToUpperInvariant(flag(flag.Length - 1))
+            Case "D"c : Return last.AddDays(-count)
+            Case "W"c : Return last.AddDays(-7 * count)
+            Case "M"c : Return last.AddMonths(-count)
+            Case "Y"c : Return last.AddYears(-count)
+        End Select
+        Return Nothing
+    End Function
+
+    Private Function FolioRows(ByVal holdings As IEnumerable(Of Holding)) As DataTable
+        Dim t = Table("Fund", "FundName", "Folio", "Scheme", "Plan", "Option", "SchemeName", "Units")
+        For Each h In holdings
+            Dim fund = Rows("Funds", Function(f) Same(f("Fund"), h.Fund)).FirstOrDefault()
+            t.Rows.Add(h.Fund, If(fund Is Nothing, "", fund("FundName")), h.Folio, h.Scheme, h.Plan, h.Option,
+                       FindScheme(h.Fund, h.Scheme, h.Plan)("SchemeName"), h.Units.ToString("0.000", Invariant))
+        Next
+        Return t
+    End Function
+
+    Private Function FundsByPan(ByVal p As Params) As List(Of DataTable)
+        Dim folios = Rows("Folios", Function(f) Same(f("PAN"), p("pan"))).Select(Function(f) CStr(f("Folio"))).ToList()
+        Dim held = Holdings(Function(t) folios.Contains(CStr(t("Folio"))))
+        Dim status = Table("Error_Code", "Error_Message", "EncryptionFlag")
+        If held.Count = 0 Then
+            status.Rows.Add("1", "No folios are held under this PAN", "N")
+            Return Answer(status)
+        End If
+        status.Rows.Add("0", "Success", "N")
+        Return Answer(status, FolioRows(held))
+    End Function
+
+    Private Function UpdatePrimaryPan(ByVal p As Params) As List(Of DataTable)
+        Dim user = FindUser(p("userid"))
+        If user Is Nothing Then Return Refuse(1, "Invalid User ID")
+        If Not Rows("Investors", Function(i) Same(i("PAN"), p("pan"))).Any() Then Return Refuse(2, "No investor holds this PAN")
+        user("PAN") = p("pan")
+        Return Answer(Status(0, "Primary PAN updated"), Copy({user}, "UserId", "PAN"))
+    End Function
+
+    Private Function PrimaryNric(ByVal p As Params) As List(Of DataTable)
+        Dim user = FindUser(p("i_Userid"))
+        If user Is Nothing Then Return Refuse(1, "Invalid User ID")
+        Dim t = Table("UserId", "PAN", "PrimaryNRIC", "IsPrimary")
+        t.Rows.Add(user("UserId"), p("pan"), user("PAN"), If(Same(user("PAN"), p("pan")), "Y", "N"))
+        Return Answer(Status(0, "Success"), t)
+    End Function
+
+    Private Function TransactionRows(ByVal transactions As IEnumerable(Of DataRow)) As DataTable
+        Dim t = Table("Folio", "Scheme", "Plan", "Option", "SchemeName", "TrxnDate", "TrxnType", "Amount", "Nav", "Units")
+        For Each x In transactions.OrderBy(Function(r) Day(r("TrxnDate")))
+            t.Rows.Add(x("Folio"), x("Scheme"), x("Plan"), x("Option"), FindScheme(CStr(x("Fund")), CStr(x("Scheme")), CStr(x("Plan")))("SchemeName"),
+                       x("TrxnDate"), x("TrxnType"), x("Amount"), x("Nav"), x("Units"))
+        Next
+        Return t
+    End Function
+
+    Private Function TransactionHistory(ByVal p As Params) As List(Of DataTable)
+        If FindUser(p("uid")) Is Nothing Then Return Refuse(1, "Invalid User ID")
+        Dim folios = Rows("Folios", Function(f) Same(f("UserId"), p("uid")) AndAlso Same(f("Fund"), p("fund"))).Select(Function(f) CStr(f("Folio"))).ToList()
+        Return Answer(Status(0, "Success"), TransactionRows(Rows("Transactions", Function(t) folios.Contains(CStr(t("Folio"))))))
+    End Function
+
+    Private Function NavGraph(ByVal p As Params) As List(Of DataTable)
+        Dim history = Navs(p("fund"), p("scheme"), p("plan"))
+        If history.Count = 0 Then Return Refuse(1, "No NAV history for this scheme and plan")
+        Dim start = PeriodStart(p("flag"), Day(history.Last()("NavDate")))
+        If start Is Nothing Then Return Refuse(2, "Unknown period flag")
+        Return Answer(Status(0, "Success"), Copy(history.Where(Function(n) Day(n("NavDate")) >= start.Value), "NavDate", "Nav"))
+    End Function
+
+    Private Function CurrentValue(ByVal h As Holding) As Double
+        Return h.Units * Number(Navs(h.Fund, h.Scheme, h.Plan).Last()("Nav"))
+    End Function
+
+    Private Function AssetClasses(ByVal p As Params) As List(Of DataTable)
+        Dim held = Holdings(Function(t) Same(t("Fund"), p("fund")) AndAlso Same(t("Folio"), p("folio"))).Where(Function(h) h.Units > 0).ToList()
+        If held.Count = 0 Then Return Refuse(1, "No holdings in this folio")
+        Dim total = held.Sum(Function(h) CurrentValue(h))
+        Dim classes = Table("AssetClass", "Value", "Percentage")
+        For Each g In held.GroupBy(Function(h) CStr(FindScheme(h.Fund, h.Scheme, h.Plan)("AssetClass")))
+            Dim value = g.Sum(Function(h) CurrentValue(h))
+            classes.Rows.Add(g.Key, value.ToString("0.00", Invariant), (100 * value / total).ToString("0.00", Invariant))
+        Next
+        Return Answer(Status(0, "Success"), classes)
+    End Function
+
+    ' An empty option, scheme type or plan mode asks for any.
+    Private Function SchemesOnOffer(ByVal p As Params) As List(Of DataTable)
+        Dim offered = Rows("Schemes", Function(s) Same(s("Fund"), p("FUND")) AndAlso
+                                                  (p("option") = "" OrElse Same(s("Option"), p("option"))) AndAlso
+                                                  (p("Asset_Scheme_Type") = "" OrElse Same(s("SchemeType"), p("Asset_Scheme_Type"))) AndAlso
+                                                  (p("PlnMode") = "" OrElse Same(s("PlanMode"), p("PlnMode"))))
+        If offered.Count = 0 Then Return Refuse(1, "No schemes on offer for this choice")
+        Return Answer(Status(0, "Success"), Copy(offered, "Scheme", "Plan", "Option", "SchemeName", "AssetClass", "SchemeType", "PlanMode"))
+    End Function
+
+    ' Invested amount, current value and returns of a holding: the absolute return, and XIRR, the
+    ' yearly rate at which its cash flows (purchases out, redemptions and the current value in) net
+    ' to nothing.
+    Private Function PortfolioReturns(ByVal p As Params) As List(Of DataTable)
+        Dim h = Holdings(Function(t) Same(t("Fund"), p("fund")) AndAlso Same(t("Scheme"), p("scheme")) AndAlso Same(t("Plan"), p("plan")) AndAlso
+                                     Same(t("Option"), p("opt")) AndAlso Same(t("Folio"), p("folio"))).FirstOrDefault()
+        If h Is Nothing OrElse h.Units <= 0 Then Return Refuse(1, "No holding in this scheme for this folio")
+        Dim nav = Navs(h.Fund, h.Scheme, h.Plan).Last()
+        Dim flows = h.Transactions.Select(Function(t) Tuple.Create(Day(t("TrxnDate")), If(Number(t("Units")) > 0, -1, 1) * Number(t("Amount")))).ToList()
+        Dim invested = -flows.Sum(Function(f) f.Item2)
+        Dim value = CurrentValue(h)
+        flows.Add(Tuple.Create(Day(nav("NavDate")), value))
+        Dim returns = Table("Folio", "Scheme", "Plan", "Option", "SchemeName", "Units", "NavDate", "Nav", "InvestedAmount", "CurrentValue", "Gain", "AbsoluteReturn", "XIRR")
+        returns.Rows.Add(h.Folio, h.Scheme, h.Plan, h.Option, FindScheme(h.Fund, h.Scheme, h.Plan)("SchemeName"), h.Units.ToString("0.000", Invariant),
+                   nav("NavDate"), nav("Nav"), invested.ToString("0.00", Invariant), value.ToString("0.00", Invariant),
+                   (value - invested).ToString("0.00", Invariant), (100 * (value - invested) / invested).ToString("0.00", Invariant),
+                   (100 * Xirr(flows)).ToString("0.00", Invariant))
+        Return Answer(Status(0, "Success"), returns)
+    End Function
+
+    Private Function Xirr(ByVal flows As List(Of Tuple(Of Date, Double))) As Double
+        Dim first = flows.Min(Function(f) f.Item1)
+        Dim npv = Function(rate As Double) flows.Sum(Function(f) f.Item2 / Math.Pow(1 + rate, (f.Item1 - first).TotalDays / 365))
+        Dim low = -0.99, high = 10.0
+        For i = 1 To 200
+            Dim middle = (low + high) / 2
+            If npv(middle) > 0 Then low = middle Else high = middle
+        Next
+        Return (low + high) / 2
+    End Function
+
+    ' A reference number and an OTP for linking the folios under a PAN to a user; the OTP goes by
+    ' SMS to the mobile number of the PAN's investor, which here means into the stand-in's log.
+    Private Function IssueLinkingPin(ByVal p As Params) As List(Of DataTable)
+        If FindUser(p("i_Userid")) Is Nothing Then Return Refuse(1, "Invalid User ID")
+        Dim investor = Rows("Investors", Function(i) Same(i("PAN"), p("i_PAN"))).FirstOrDefault()
+        If investor Is Nothing OrElse Not Rows("Folios", Function(f) Same(f("PAN"), p("i_PAN"))).Any() Then Return Refuse(2, "No folios are held under this PAN")
+        Dim refNo = NextNumber("Pins", "RefNo", 500001)
+        Dim otp = New Random().Next(100000, 1000000).ToString()
+        Insert("Pins", "RefNo", refNo, "PAN", p("i_PAN"), "UserId", p("i_Userid"), "Relation", p("i_relation"), "Otp", otp, "Used", "N")
+        Program.Log("SMS to " & CStr(investor("Mobile")) & ": Your OTP for linking your folios is " & otp & " (ref " & refNo & ")")
+        Dim t = Table("RefNo", "Mobile")
+        t.Rows.Add(refNo.ToString(), investor("Mobile"))
+        Return Answer(Status(0, "OTP sent to the registered mobile number"), t)
+    End Function
+
+    Private Function AssociateFolios(ByVal p As Params) As List(Of DataTable)
+        Dim pin = Rows("Pins", Function(x) Same(x("RefNo"), p("refno")) AndAlso Same(x("Used"), "N")).FirstOrDefault()
+        If pin Is Nothing OrElse Not Same(pin("Otp"), p("otp")) Then Return Refuse(1, "Invalid reference number or OTP")
+        pin("Used") = "Y"
+        Dim folios = Rows("Folios", Function(f) Same(f("PAN"), pin("PAN")))
+        For Each folio In folios
+            folio("UserId") = pin("UserId")
+        Next
+        Return Answer(Status(0, "Folios linked"), Copy(folios, "Fund", "Folio", "PAN", "UserId"))
+    End Function
+
+    Private Function DeassociateFolio(ByVal p As Params) As List(Of DataTable)
+        Dim folio = Rows("Folios", Function(f) Same(f("Folio"), p("acno")) AndAlso CStr(f("UserId")) <> "").FirstOrDefault()
+        If folio Is Nothing Then Return Refuse(1, "This folio is not linked to a user")
+        folio("UserId") = ""
+        Return Answer(Status(0, "Folio unlinked"), Copy({folio}, "Fund", "Folio"))
+    End Function
+
+    Private Function FoliosByMobile(ByVal p As Params) As List(Of DataTable)
+        Dim folios = Rows("Folios", Function(f) Same(f("UserId"), p("i_Userid")) AndAlso Same(f("Mobile"), p("i_mobile")))
+        If folios.Count = 0 Then Return Refuse(1, "No folios of this user are registered with this mobile number")
+        Return Answer(Status(0, "Success"), Copy(folios, "Fund", "Folio", "PAN", "Mobile", "Email"))
     End Function
 #End Region
 End Module
