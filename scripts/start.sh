@@ -10,7 +10,7 @@ if [ -s "$RUN_DIR/pids" ]; then
 fi
 mkdir -p "$RUN_DIR/nginx"
 
-for project in src/LorveRix.vbproj stubs/Cdo/Cdo.vbproj stubs/SqlServer/SqlServer.vbproj; do
+for project in src/LorveRix.vbproj stubs/Cdo/Cdo.vbproj stubs/SqlServer/SqlServer.vbproj stubs/AcStatement/AcStatement.vbproj; do
   dotnet build "$ROOT/$project" --nologo -v q
 done
 
@@ -49,9 +49,15 @@ started $!
   > "$RUN_DIR/smtp.log" 2>&1 &
 started $!
 
-MONO_IOMAP=all fastcgi-mono-server4 "/applications=/:$ROOT/src" "/socket=tcp:127.0.0.1:$FASTCGI_PORT" \
+MONO_IOMAP=all fastcgi-mono-server4 "/applications=/:$ROOT/src,/AcStatementService:$ROOT/stubs/AcStatement" "/socket=tcp:127.0.0.1:$FASTCGI_PORT" \
   > "$RUN_DIR/fastcgi.log" 2>&1 &
 started $!
+
+# The account-statement stand-in answers at the URL in Web.config's applicationSettings; nginx
+# listens on that URL's port too where it isn't HTTP_PORT.
+statement_port=$(sed -n 's|.*<value>http://127.0.0.1:\([0-9]*\)/AcStatementService/.*|\1|p' "$ROOT/src/Web.config")
+listen="listen 127.0.0.1:$HTTP_PORT;"
+[ "$statement_port" = "$HTTP_PORT" ] || listen="$listen listen 127.0.0.1:$statement_port;"
 
 cat > "$RUN_DIR/nginx/nginx.conf" <<EOF
 daemon off;
@@ -66,7 +72,7 @@ http {
   uwsgi_temp_path $RUN_DIR/nginx/uwsgi;
   scgi_temp_path $RUN_DIR/nginx/scgi;
   server {
-    listen 127.0.0.1:$HTTP_PORT;
+    $listen
     root $ROOT/src;
     location / {
       fastcgi_pass 127.0.0.1:$FASTCGI_PORT;

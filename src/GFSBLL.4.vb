@@ -163,7 +163,7 @@ Partial Public Class GFSBLL
                             strArr = Split(filepathnew, "\")
 
                             strArr = Split(filepathnew, "\")
-                            filepath = "https://statements.example/SYVELINApi/AcStatement/" & strArr(UBound(strArr))
+                            filepath = "https://statements.example/SYVELINApi/AcStatement/" & Path.GetFileName(strArr(UBound(strArr)))
                             encDataset = PreparereturnDataSet("0", "Success", "N", filepath)
                         End If
                     End If

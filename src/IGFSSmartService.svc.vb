@@ -7,6 +7,7 @@ Imports System.Text
 ''' wrapping is what lets Testdata read the body as a DataTable. Keep these steps in this order when
 ''' adding an operation.
 ''' </summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.PerCall)>
 Public Class SYVELINSmartService
     Implements IGFSSmartService
     ''' <summary>

@@ -35,7 +35,6 @@ Public Class RuleTests
     End Sub
 
     Private Function WebConfigPassword() As String
-        Dim webConfig = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src", "Web.config")
-        Return XDocument.Load(webConfig).Descendants("add").First(Function(a) a.@key = "password").@value
+        Return XDocument.Load(Path.Combine(SourceDir, "Web.config")).Descendants("add").First(Function(a) a.@key = "password").@value
     End Function
 End Class

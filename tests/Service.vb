@@ -20,6 +20,8 @@ Public Module Service
     Public Const AdminUser As String = "mobileadmin"
     Public Const AdminPassword As String = "LocalAdmin2026"
     Public Const Fund As String = "MFS"
+    ' src/, the application root, beside the folder of the tests' build.
+    Public ReadOnly SourceDir As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "src"))
 
     Public Function Enc(ByVal text As String) As String
         Return Convert.ToBase64String(Encoding.UTF8.GetBytes(text))
@@ -73,9 +75,9 @@ Public Module Service
         Return JObject.Parse(JToken.Parse(answer).Value(Of String)())
     End Function
 
-    ' The first table: Dtinformation, or Table where GetData leaves the tables unnamed.
+    ' Error_Code of the first table: Dtinformation, or Table where GetData leaves the tables unnamed.
     Public Function ErrorCode(ByVal result As JObject) As String
-        Return result.Properties().First().Value(0)("Error_Code").ToString()
+        Return CType(result.Properties().First().Value(0), JObject).GetValue("Error_Code", StringComparison.OrdinalIgnoreCase).ToString()
     End Function
 
     ''' <summary>

@@ -56,7 +56,7 @@ Namespace My
         <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.WebServiceUrl),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("http://203.0.113.10:7326/AccountStatementService.asmx")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1:8471/AcStatementService/AccountStatementService.asmx")>  _
         Public ReadOnly Property LorveRix_GFSUATAcStatement_AccountStatementService() As String
             Get
                 Return CType(Me("LorveRix_GFSUATAcStatement_AccountStatementService"),String)

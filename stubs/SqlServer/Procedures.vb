@@ -24,7 +24,14 @@ Public Module Procedures
         {"mobile_GetInvpin", AddressOf IssueLinkingPin},
         {"mobileapp_AssociateFolio", AddressOf AssociateFolios},
         {"MOBILEAPP_DeAssociateFolio", AddressOf DeassociateFolio},
-        {"MOBILEAPP_Smartservice_foliowithmobile", AddressOf FoliosByMobile}
+        {"MOBILEAPP_Smartservice_foliowithmobile", AddressOf FoliosByMobile},
+        {"Mobileapp_RedSave", AddressOf SaveRedemption},
+        {"Mobileapp_SwitchSave", AddressOf SaveSwitch},
+        {"mobileapp_get_email", AddressOf FolioEmail},
+        {"mobileapp_Mob_InsertSMSLog", AddressOf RecordSms},
+        {"Mobileapp_AP_InsertGenericUpdates_Prisavo", AddressOf RecordGenericUpdate},
+        {"mobileapp_MobileAcstRefnoGeneration", AddressOf NextStatementRefNo},
+        {"Mobileapp_InsertAcst", AddressOf RecordStatementRequest}
     }
 
     Public Function Run(ByVal name As String, ByVal p As Params) As List(Of DataTable)
@@ -336,6 +343,117 @@ Public Module Procedures
         Dim folios = Rows("Folios", Function(f) Same(f("UserId"), p("i_Userid")) AndAlso Same(f("Mobile"), p("i_mobile")))
         If folios.Count = 0 Then Return Refuse(1, "No folios of this user are registered with this mobile number")
         Return Answer(Status(0, "Success"), Copy(folios, "Fund", "Folio", "PAN", "Mobile", "Email"))
+    End Function
+#End Region
+#Region "Transactions and statements"
+    ' The units a redemption or switch takes from a holding: all of it (RedFlg F), the units asked
+    ' (UntAmtFlg U) or the units the amount asked buys at the latest NAV; Nothing when that is more
+    ' than the holding or none.
+    Private Function UnitsAsked(ByVal h As Holding, ByVal nav As Double, ByVal redFlag As String, ByVal unitAmountFlag As String, ByVal value As Double) As Double?
+        Dim units = If(Same(redFlag, "F"), h.Units, If(Same(unitAmountFlag, "U"), value, value / nav))
+        If units <= 0 OrElse units > h.Units + 0.0005 Then Return Nothing
+        Return units
+    End Function
+
+    Private Sub RecordTransaction(ByVal fund As String, ByVal folio As String, ByVal scheme As String, ByVal plan As String, ByVal [option] As String,
+                                  ByVal day As Object, ByVal type As String, ByVal units As Double, ByVal nav As Double)
+        Insert("Transactions", "TrxnNo", NextNumber("Transactions", "TrxnNo", 1), "Fund", fund, "Folio", folio, "Scheme", scheme, "Plan", plan,
+               "Option", [option], "TrxnDate", day, "TrxnType", type, "Amount", Math.Abs(units * nav).ToString("0.00", Invariant),
+               "Nav", nav.ToString("0.0000", Invariant), "Units", units.ToString("0.000", Invariant))
+    End Sub
+
+    Private Function HoldingOf(ByVal fund As String, ByVal folio As String, ByVal scheme As String, ByVal plan As String, ByVal [option] As String) As Holding
+        Return Holdings(Function(t) Same(t("Fund"), fund) AndAlso Same(t("Folio"), folio) AndAlso Same(t("Scheme"), scheme) AndAlso
+                                    Same(t("Plan"), plan) AndAlso Same(t("Option"), [option])).FirstOrDefault()
+    End Function
+
+    Private Function SaveRedemption(ByVal p As Params) As List(Of DataTable)
+        Dim h = HoldingOf(p("i_Fund"), p("i_Acno"), p("i_Scheme"), p("i_Plan"), p("i_Option"))
+        If h Is Nothing Then Return Refuse(1, "No holding in this scheme for this folio")
+        Dim nav = Number(Navs(h.Fund, h.Scheme, h.Plan).Last()("Nav"))
+        Dim units = UnitsAsked(h, nav, p("i_RedFlg"), p("i_UntAmtFlg"), Number(p("i_UntAmtValue")))
+        If units Is Nothing Then Return Refuse(2, "The redemption asks for more than the holding")
+        Dim ihNo = NextNumber("Redemptions", "IHNo", 700001)
+        Insert("Redemptions", "IHNo", ihNo, "Fund", h.Fund, "Folio", h.Folio, "Scheme", h.Scheme, "Plan", h.Plan, "Option", h.Option,
+               "Units", units.Value.ToString("0.000", Invariant), "UserId", p("i_Userid"), "TrnDate", p.Value("i_TrnDate"), "BankAccount", p("i_bnkacno"))
+        RecordTransaction(h.Fund, h.Folio, h.Scheme, h.Plan, h.Option, p.Value("i_TrnDate"), "Redemption", -units.Value, nav)
+        Dim t = Table("IHNo", "Units", "Amount")
+        t.Rows.Add(ihNo.ToString(), units.Value.ToString("0.000", Invariant), (units.Value * nav).ToString("0.00", Invariant))
+        Return Answer(Status(0, "Redemption recorded"), t)
+    End Function
+
+    ' The target scheme is the fund's own: the switch carries the target fund as one character.
+    Private Function SaveSwitch(ByVal p As Params) As List(Of DataTable)
+        Dim h = HoldingOf(p("i_Ffund"), p("i_Facno"), p("i_Fscheme"), p("i_Fplan"), p("i_Foption"))
+        If h Is Nothing Then Return Refuse(1, "No holding in this scheme for this folio")
+        Dim target = FindScheme(h.Fund, p("i_Tscheme"), p("i_Tplan"))
+        If target Is Nothing OrElse (Same(target("Scheme"), h.Scheme) AndAlso Same(target("Plan"), h.Plan)) Then Return Refuse(3, "Unknown target scheme")
+        Dim nav = Number(Navs(h.Fund, h.Scheme, h.Plan).Last()("Nav"))
+        Dim units = UnitsAsked(h, nav, p("i_RedFlg"), p("i_UntAmtFlg"), Number(p("i_UntAmtValue")))
+        If units Is Nothing Then Return Refuse(2, "The switch asks for more than the holding")
+        Dim targetNav = Number(Navs(h.Fund, CStr(target("Scheme")), CStr(target("Plan"))).Last()("Nav"))
+        Dim targetFolio = If(p("i_Tacno") = "" OrElse p("i_Tacno") = "0", h.Folio, p("i_Tacno"))
+        Dim switchNo = NextNumber("Switches", "SwitchNo", 800001)
+        Insert("Switches", "SwitchNo", switchNo, "Fund", h.Fund, "Folio", h.Folio, "Scheme", h.Scheme, "Plan", h.Plan, "Option", h.Option,
+               "TargetFolio", targetFolio, "TargetScheme", target("Scheme"), "TargetPlan", target("Plan"), "TargetOption", p("i_Toption"),
+               "Units", units.Value.ToString("0.000", Invariant), "UserId", p("i_Userid"), "Agent", p("i_Agent"), "TrnDate", p.Value("i_TrnDate"))
+        RecordTransaction(h.Fund, h.Folio, h.Scheme, h.Plan, h.Option, p.Value("i_TrnDate"), "Switch Out", -units.Value, nav)
+        RecordTransaction(h.Fund, targetFolio, CStr(target("Scheme")), CStr(target("Plan")), p("i_Toption"), p.Value("i_TrnDate"), "Switch In",
+                          units.Value * nav / targetNav, targetNav)
+        Dim t = Table("SwitchNo", "Units", "Amount")
+        t.Rows.Add(switchNo.ToString(), units.Value.ToString("0.000", Invariant), (units.Value * nav).ToString("0.00", Invariant))
+        Return Answer(Status(0, "Switch recorded"), t)
+    End Function
+
+    ' Only the folio's email: GetData reads it from the first table.
+    Private Function FolioEmail(ByVal p As Params) As List(Of DataTable)
+        Return Answer(Copy(Rows("Folios", Function(f) Same(f("Fund"), p("Fund")) AndAlso Same(f("Folio"), p("Folio"))), "Email"))
+    End Function
+
+    ' Records the SMS; sending it means writing it to the stand-in's log.
+    Private Function RecordSms(ByVal p As Params) As List(Of DataTable)
+        Dim smsNo = NextNumber("SmsLog", "SmsNo", 1)
+        Insert("SmsLog", "SmsNo", smsNo, "Fund", p("i_Fund"), "Folio", p("i_Folio"), "TrNo", p("i_TrNo"), "TrType", p("i_TrType"),
+               "IHNo", p("i_IHNo"), "MobileNo", p("i_MobileNo"), "Otp", p("i_OtpNo"), "Message", p("i_Msg"))
+        Program.Log("SMS to " & p("i_MobileNo") & ": " & p("i_Msg"))
+        Dim t = Table("SmsNo")
+        t.Rows.Add(smsNo.ToString())
+        Return Answer(Status(0, "SMS recorded"), t)
+    End Function
+
+    ' Records the update the XML describes: its root names the kind, its child elements the fields.
+    Private Function RecordGenericUpdate(ByVal p As Params) As List(Of DataTable)
+        Dim update As XElement
+        Try
+            update = XElement.Parse(p("Param"))
+        Catch ex As Xml.XmlException
+            Return Refuse(1, "The update is not well-formed XML")
+        End Try
+        Dim updateNo = NextNumber("GenericUpdates", "UpdateNo", 900001)
+        Insert("GenericUpdates", "UpdateNo", updateNo, "Kind", update.Name.LocalName,
+               "Fields", String.Join(";", update.Elements().Select(Function(e) e.Name.LocalName & "=" & e.Value)), "Xml", p("Param"))
+        Dim t = Table("UpdateNo", "Kind")
+        t.Rows.Add(updateNo.ToString(), update.Name.LocalName)
+        Return Answer(Status(0, "Update recorded"), t)
+    End Function
+
+    Private Function NextStatementRefNo(ByVal p As Params) As List(Of DataTable)
+        Dim refNo = NextNumber("StatementRefNos", "RefNo", 300001)
+        Insert("StatementRefNos", "RefNo", refNo)
+        Dim t = Table("RefNo")
+        t.Rows.Add(refNo.ToString())
+        Return Answer(t)
+    End Function
+
+    Private Function RecordStatementRequest(ByVal p As Params) As List(Of DataTable)
+        If Not Rows("Folios", Function(f) Same(f("Fund"), p("i_Fund")) AndAlso Same(f("Folio"), p("i_Acno"))).Any() Then Return Refuse(1, "Unknown folio")
+        If CDate(p.Value("i_Fromdt")) > CDate(p.Value("i_Todt")) Then Return Refuse(2, "The statement period ends before it starts")
+        Insert("Statements", "RefNo", p("i_Refno"), "Fund", p("i_Fund"), "Folio", p("i_Acno"), "Scheme", p("i_Sch"), "Plan", p("i_Pln"),
+               "Option", p("i_Opt"), "FromDate", p.Value("i_Fromdt"), "ToDate", p.Value("i_Todt"), "Remarks", p("i_Remarks"),
+               "Source", p("i_source"), "Branch", p("i_branch"), "Language", p("i_language"), "SoaType", p("i_soatype"))
+        Dim t = Table("refno")
+        t.Rows.Add(p("i_Refno"))
+        Return Answer(Status(0, "Statement request recorded"), t)
     End Function
 #End Region
 End Module
