@@ -1134,7 +1134,7 @@ Public Class GetData
             objsqlconnection = New SqlConnection(TamperProofStringDecode(kfinconstr, "KBCONSTR"))
             dagetmaster = New SqlDataAdapter("MobileApp_AP_MyMonthlyAUM_Prisavo", objsqlconnection)
             dagetmaster.SelectCommand.CommandType = CommandType.StoredProcedure
-            dagetmaster.SelectCommand.Parameters.Add("@fund", SqlDbType.VarChar, 200).Value = Userid
+            dagetmaster.SelectCommand.Parameters.Add("@fund", SqlDbType.VarChar, 200).Value = Fund
             dagetmaster.SelectCommand.Parameters.Add("@UserID", SqlDbType.VarChar, 200).Value = Userid
             dagetmaster.SelectCommand.Parameters.Add("@period", SqlDbType.VarChar, 200).Value = Period1
             dagetmaster.SelectCommand.Parameters.Add("@period2", SqlDbType.VarChar, 200).Value = Period2

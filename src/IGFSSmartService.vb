@@ -168,7 +168,7 @@ Public Interface IGFSSmartService
     Function Commissiondetails(Adminusername As String, Adminpassword As String, IMEI As String, OS As String, APKVer As String, Fund As String, UserID As String, Period1 As String, Period2 As String, Fimmno As String, Flag As String) As String
 
     <OperationContract()>
-    <WebInvoke(UriTemplate:="/AgentDownline?Adminusername={Adminusername}&Adminpassword={Adminpassword}&IMEI={IMEI}&OS={OS}&APKVer={APKVer}&Fund={Fund}&Nric ={Nric}", Method:="POST", ResponseFormat:=WebMessageFormat.Json)> _
+    <WebInvoke(UriTemplate:="/AgentDownline?Adminusername={Adminusername}&Adminpassword={Adminpassword}&IMEI={IMEI}&OS={OS}&APKVer={APKVer}&Fund={Fund}&Nric={Nric}", Method:="POST", ResponseFormat:=WebMessageFormat.Json)> _
     Function AgentDownline(Adminusername As String, Adminpassword As String, IMEI As String, OS As String, APKVer As String, Fund As String, Nric As String) As String
 
     <OperationContract()>

@@ -31,7 +31,15 @@ Public Module Procedures
         {"mobileapp_Mob_InsertSMSLog", AddressOf RecordSms},
         {"Mobileapp_AP_InsertGenericUpdates_Prisavo", AddressOf RecordGenericUpdate},
         {"mobileapp_MobileAcstRefnoGeneration", AddressOf NextStatementRefNo},
-        {"Mobileapp_InsertAcst", AddressOf RecordStatementRequest}
+        {"Mobileapp_InsertAcst", AddressOf RecordStatementRequest},
+        {"mobileapp_get_userinfo_dist", AddressOf DistributorByNric},
+        {"MobileApp_AP_TrxnDetailsforPeriod_Prisavo", AddressOf ClientTransactions},
+        {"MobileApp_AP_MySalesbyFund_Prisavo", AddressOf SalesByFund},
+        {"MobileApp_AP_MyMonthlyAUM_Prisavo", AddressOf MonthlyAum},
+        {"MobileApp_AP_Commissiondetails_Prisavo", AddressOf Commissions},
+        {"MobileApp_AP_EIBAgentDownline_Tree_Prisavo", AddressOf Downline},
+        {"Mobileapp_agentdetails", AddressOf AgentDetails},
+        {"Mobileapp_brokerdetailsbyfolio", AddressOf BrokerOfFolio}
     }
 
     Public Function Run(ByVal name As String, ByVal p As Params) As List(Of DataTable)
@@ -454,6 +462,135 @@ Public Module Procedures
         Dim t = Table("refno")
         t.Rows.Add(p("i_Refno"))
         Return Answer(Status(0, "Statement request recorded"), t)
+    End Function
+#End Region
+#Region "Distributors"
+    Private ReadOnly AgentColumns As String() = {"AgentCode", "AgentName", "NRIC", "FimmNo", "Upline", "Email", "Mobile"}
+
+    Private Function FindAgent(ByVal column As String, ByVal value As String) As DataRow
+        Return Rows("Agents", Function(a) value <> "" AndAlso Same(a(column), value)).FirstOrDefault()
+    End Function
+
+    ' The agent of a distributor's user id.
+    Private Function AgentOfUser(ByVal userId As String) As DataRow
+        Dim user = FindUser(userId)
+        Return If(user Is Nothing, Nothing, FindAgent("AgentCode", CStr(user("Agent"))))
+    End Function
+
+    ' The transactions on the folios of the agent's clients, in the fund.
+    Private Function ClientTransactionsOf(ByVal agent As DataRow, ByVal fund As String) As List(Of DataRow)
+        Dim folios = Rows("Folios", Function(f) Same(f("Agent"), agent("AgentCode")) AndAlso Same(f("Fund"), fund)).Select(Function(f) CStr(f("Folio"))).ToList()
+        Return Rows("Transactions", Function(t) Same(t("Fund"), fund) AndAlso folios.Contains(CStr(t("Folio"))))
+    End Function
+
+    ' The first day of the month a period names: yyyy-MM, yyyyMM or a yyyy-MM-dd date in it.
+    Private Function MonthOf(ByVal period As String) As Date?
+        Dim day As Date
+        If Not Date.TryParseExact(period, {"yyyy-MM", "yyyyMM", "yyyy-MM-dd"}, Invariant, Globalization.DateTimeStyles.None, day) Then Return Nothing
+        Return New Date(day.Year, day.Month, 1)
+    End Function
+
+    Private Function DistributorByNric(ByVal p As Params) As List(Of DataTable)
+        Dim agent = FindAgent("NRIC", p("nric"))
+        If agent Is Nothing Then Return Refuse(1, "No distributor has this NRIC")
+        Return Answer(Status(0, "Success"), Copy({agent}, AgentColumns))
+    End Function
+
+    ' Counted back from the latest of the clients' transactions.
+    Private Function ClientTransactions(ByVal p As Params) As List(Of DataTable)
+        Dim agent = AgentOfUser(p("UserID"))
+        If agent Is Nothing Then Return Refuse(1, "This user is not a distributor")
+        Dim transactions = ClientTransactionsOf(agent, p("fund"))
+        If transactions.Count = 0 Then Return Refuse(2, "No transactions of this distributor's clients")
+        Dim start = PeriodStart(p("Flag"), transactions.Max(Function(t) Day(t("TrxnDate"))))
+        If start Is Nothing Then Return Refuse(3, "Unknown period flag")
+        Return Answer(Status(0, "Success"), TransactionRows(transactions.Where(Function(t) Day(t("TrxnDate")) >= start.Value)))
+    End Function
+
+    ' Purchases by the agent's clients from the first month through the second, by scheme.
+    Private Function SalesByFund(ByVal p As Params) As List(Of DataTable)
+        Dim agent = AgentOfUser(p("UserID"))
+        If agent Is Nothing Then Return Refuse(1, "This user is not a distributor")
+        Dim first = MonthOf(p("period")), last = MonthOf(p("period2"))
+        If first Is Nothing OrElse last Is Nothing Then Return Refuse(3, "Periods are months, yyyy-MM")
+        Dim sales = ClientTransactionsOf(agent, p("fund")).Where(Function(t) Same(t("TrxnType"), "Purchase") AndAlso
+                                                                         Day(t("TrxnDate")) >= first.Value AndAlso Day(t("TrxnDate")) < last.Value.AddMonths(1)).ToList()
+        If sales.Count = 0 Then Return Refuse(2, "No sales in these periods")
+        Dim bySchemes = Table("Fund", "Scheme", "Plan", "SchemeName", "Sales", "Transactions")
+        For Each g In sales.GroupBy(Function(x) CStr(x("Scheme")) & "|" & CStr(x("Plan")))
+            Dim x = g.First()
+            bySchemes.Rows.Add(x("Fund"), x("Scheme"), x("Plan"), FindScheme(CStr(x("Fund")), CStr(x("Scheme")), CStr(x("Plan")))("SchemeName"),
+                       g.Sum(Function(r) Number(r("Amount"))).ToString("0.00", Invariant), g.Count().ToString())
+        Next
+        Return Answer(Status(0, "Success"), bySchemes)
+    End Function
+
+    ' The value of the agent's clients' holdings at each month's end, at that day's latest NAV.
+    Private Function MonthlyAum(ByVal p As Params) As List(Of DataTable)
+        Dim agent = AgentOfUser(p("UserID"))
+        If agent Is Nothing Then Return Refuse(1, "This user is not a distributor")
+        Dim first = MonthOf(p("period")), last = MonthOf(p("period2"))
+        If first Is Nothing OrElse last Is Nothing OrElse last.Value < first.Value Then Return Refuse(3, "Periods are months, yyyy-MM, the first not after the second")
+        Dim transactions = ClientTransactionsOf(agent, p("fund"))
+        Dim t = Table("Month", "AUM")
+        Dim month = first.Value
+        While month <= last.Value
+            Dim monthEnd = month.AddMonths(1).AddDays(-1)
+            Dim aum = 0.0
+            For Each g In transactions.Where(Function(x) Day(x("TrxnDate")) <= monthEnd).GroupBy(Function(x) CStr(x("Scheme")) & "|" & CStr(x("Plan")))
+                Dim known = Navs(CStr(g.First()("Fund")), CStr(g.First()("Scheme")), CStr(g.First()("Plan"))).Where(Function(n) Day(n("NavDate")) <= monthEnd).ToList()
+                If known.Count > 0 Then aum += g.Sum(Function(x) Number(x("Units"))) * Number(known.Last()("Nav"))
+            Next
+            t.Rows.Add(month.ToString("yyyy-MM", Invariant), aum.ToString("0.00", Invariant))
+            month = month.AddMonths(1)
+        End While
+        Return Answer(Status(0, "Success"), t)
+    End Function
+
+    ' The agent is the user's, or the one with that FIMM number.
+    Private Function Commissions(ByVal p As Params) As List(Of DataTable)
+        Dim agent = If(AgentOfUser(p("UserID")), FindAgent("FimmNo", p("fimmno")))
+        If agent Is Nothing Then Return Refuse(1, "This user is not a distributor")
+        Dim first = MonthOf(p("period")), last = MonthOf(p("period2"))
+        If first Is Nothing OrElse last Is Nothing Then Return Refuse(3, "Periods are months, yyyy-MM")
+        Dim paid = Rows("Commissions", Function(c) Same(c("AgentCode"), agent("AgentCode")) AndAlso Same(c("Fund"), p("fund")) AndAlso
+                                                   Day(c("CommDate")) >= first.Value AndAlso Day(c("CommDate")) < last.Value.AddMonths(1))
+        If paid.Count = 0 Then Return Refuse(2, "No commissions in these periods")
+        Return Answer(Status(0, "Success"), Copy(paid, "AgentCode", "Fund", "Folio", "Scheme", "CommDate", "Amount"))
+    End Function
+
+    ' The agents under the agent with the NRIC, level by level.
+    Private Function Downline(ByVal p As Params) As List(Of DataTable)
+        Dim agent = FindAgent("NRIC", p("Nric"))
+        If agent Is Nothing Then Return Refuse(1, "No agent has this NRIC")
+        Dim t = Table({"Level"}.Concat(AgentColumns).ToArray())
+        Dim level = New List(Of DataRow) From {agent}
+        Dim depth = 0
+        Do
+            depth += 1
+            Dim codes = level.Select(Function(a) CStr(a("AgentCode"))).ToList()
+            level = Rows("Agents", Function(a) codes.Any(Function(c) Same(a("Upline"), c)))
+            For Each a In level
+                t.Rows.Add(New Object() {depth.ToString()}.Concat(AgentColumns.Select(Function(c) a(c))).ToArray())
+            Next
+        Loop While level.Count > 0
+        Return Answer(Status(0, "Success"), t)
+    End Function
+
+    Private Function AgentDetails(ByVal p As Params) As List(Of DataTable)
+        Dim agent = FindAgent("AgentCode", p("agentcode"))
+        If agent Is Nothing Then Return Refuse(1, "Unknown agent code")
+        Return Answer(Status(0, "Success"), Copy({agent}, AgentColumns))
+    End Function
+
+    Private Function BrokerOfFolio(ByVal p As Params) As List(Of DataTable)
+        Dim folio = Rows("Folios", Function(f) Same(f("Folio"), p("folio"))).FirstOrDefault()
+        Dim agent = If(folio Is Nothing, Nothing, FindAgent("AgentCode", CStr(folio("Agent"))))
+        If agent Is Nothing Then Return Refuse(1, "This folio has no broker")
+        Dim t = Copy({agent}, AgentColumns)
+        t.Columns.Add("Folio")
+        t.Rows(0)("Folio") = folio("Folio")
+        Return Answer(Status(0, "Success"), t)
     End Function
 #End Region
 End Module
