@@ -490,10 +490,14 @@ Public Module Procedures
         Return New Date(day.Year, day.Month, 1)
     End Function
 
-    Private Function DistributorByNric(ByVal p As Params) As List(Of DataTable)
-        Dim agent = FindAgent("NRIC", p("nric"))
-        If agent Is Nothing Then Return Refuse(1, "No distributor has this NRIC")
+    ' The agent's row, or the refusal where there is no agent.
+    Private Function AgentAnswer(ByVal agent As DataRow, ByVal refusal As String) As List(Of DataTable)
+        If agent Is Nothing Then Return Refuse(1, refusal)
         Return Answer(Status(0, "Success"), Copy({agent}, AgentColumns))
+    End Function
+
+    Private Function DistributorByNric(ByVal p As Params) As List(Of DataTable)
+        Return AgentAnswer(FindAgent("NRIC", p("nric")), "No distributor has this NRIC")
     End Function
 
     ' Counted back from the latest of the clients' transactions.
@@ -578,9 +582,7 @@ Public Module Procedures
     End Function
 
     Private Function AgentDetails(ByVal p As Params) As List(Of DataTable)
-        Dim agent = FindAgent("AgentCode", p("agentcode"))
-        If agent Is Nothing Then Return Refuse(1, "Unknown agent code")
-        Return Answer(Status(0, "Success"), Copy({agent}, AgentColumns))
+        Return AgentAnswer(FindAgent("AgentCode", p("agentcode")), "Unknown agent code")
     End Function
 
     Private Function BrokerOfFolio(ByVal p As Params) As List(Of DataTable)
