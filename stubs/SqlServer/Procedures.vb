@@ -52,8 +52,18 @@ Public Module Procedures
 
 #Region "Answers"
     Private Function Status(ByVal code As Integer, ByVal message As String) As DataTable
-        Dim t = Table("Error_Code", "Error_Message")
-        t.Rows.Add(code.ToString(), message)
+        Return Row("Error_Code", code.ToString(), "Error_Message", message)
+    End Function
+
+    ' A one-row table of name and value pairs.
+    Private Function Row(ByVal ParamArray pairs() As Object) As DataTable
+        Dim t As New DataTable
+        Dim values As New List(Of Object)
+        For i = 0 To pairs.Length - 1 Step 2
+            t.Columns.Add(CStr(pairs(i)))
+            values.Add(pairs(i + 1))
+        Next
+        t.Rows.Add(values.ToArray())
         Return t
     End Function
 
@@ -68,8 +78,8 @@ Public Module Procedures
     ' A table of the given columns of store rows.
     Private Function Copy(ByVal rows As IEnumerable(Of DataRow), ByVal ParamArray columns() As String) As DataTable
         Dim t = Table(columns)
-        For Each row In rows
-            t.Rows.Add(columns.Select(Function(c) row(c)).ToArray())
+        For Each source In rows
+            t.Rows.Add(columns.Select(Function(c) source(c)).ToArray())
         Next
         Return t
     End Function
@@ -88,9 +98,7 @@ Public Module Procedures
         Dim slno = NextNumber("RequestLog", "KMR_Slno", 1)
         Insert("RequestLog", "KMR_Slno", slno, "Fund", p("i_fund"), "ReqParam", p("i_reqparam"), "Response", p("i_response"),
                "Roundtripno", p("KMR_Roundtripno"), "ReqSucess", p("KMR_ReqSucess"), "Triptype", p("Triptype"), "LoggedAt", Date.Now.ToString("s"))
-        Dim t = Table("KMR_Slno")
-        t.Rows.Add(slno.ToString())
-        Return Answer(t)
+        Return Answer(Row("KMR_Slno", slno.ToString()))
     End Function
 #End Region
 
@@ -138,9 +146,7 @@ Public Module Procedures
     Private Function ForgotUsername(ByVal p As Params) As List(Of DataTable)
         Dim user = Rows("Users", Function(u) Same(u("Email"), p("i_mailid"))).FirstOrDefault()
         If user Is Nothing Then Return Refuse(1, "No user is registered with this email")
-        Dim t = Table("User ID", "Email", "hintques")
-        t.Rows.Add(user("UserId"), user("Email"), user("HintQues"))
-        Return Answer(Status(0, "Success"), t)
+        Return Answer(Status(0, "Success"), Row("User ID", user("UserId"), "Email", user("Email"), "hintques", user("HintQues")))
     End Function
 
     Private Function ForgotUserIdDetails(ByVal p As Params) As List(Of DataTable)
@@ -152,9 +158,7 @@ Public Module Procedures
     ' Always two tables: Flg "Y" when the email and the NRIC belong to one investor.
     Private Function CheckEmail(ByVal p As Params) As List(Of DataTable)
         Dim found = Rows("Investors", Function(i) Same(i("Email"), p("email")) AndAlso Same(i("PAN"), p("nric"))).Any()
-        Dim flag = Table("Flg")
-        flag.Rows.Add(If(found, "Y", "N"))
-        Return Answer(If(found, Status(0, "Success"), Status(1, "The email and NRIC do not belong to one investor")), flag)
+        Return Answer(If(found, Status(0, "Success"), Status(1, "The email and NRIC do not belong to one investor")), Row("Flg", If(found, "Y", "N")))
     End Function
 #End Region
 #Region "Folios and portfolio"
@@ -229,9 +233,8 @@ Public Module Procedures
     Private Function PrimaryNric(ByVal p As Params) As List(Of DataTable)
         Dim user = FindUser(p("i_Userid"))
         If user Is Nothing Then Return Refuse(1, "Invalid User ID")
-        Dim t = Table("UserId", "PAN", "PrimaryNRIC", "IsPrimary")
-        t.Rows.Add(user("UserId"), p("pan"), user("PAN"), If(Same(user("PAN"), p("pan")), "Y", "N"))
-        Return Answer(Status(0, "Success"), t)
+        Return Answer(Status(0, "Success"), Row("UserId", user("UserId"), "PAN", p("pan"), "PrimaryNRIC", user("PAN"),
+                                                "IsPrimary", If(Same(user("PAN"), p("pan")), "Y", "N")))
     End Function
 
     Private Function TransactionRows(ByVal transactions As IEnumerable(Of DataRow)) As DataTable
@@ -324,9 +327,7 @@ Public Module Procedures
         Dim otp = New Random().Next(100000, 1000000).ToString()
         Insert("Pins", "RefNo", refNo, "PAN", p("i_PAN"), "UserId", p("i_Userid"), "Relation", p("i_relation"), "Otp", otp, "Used", "N")
         Program.Log("SMS to " & CStr(investor("Mobile")) & ": Your OTP for linking your folios is " & otp & " (ref " & refNo & ")")
-        Dim t = Table("RefNo", "Mobile")
-        t.Rows.Add(refNo.ToString(), investor("Mobile"))
-        Return Answer(Status(0, "OTP sent to the registered mobile number"), t)
+        Return Answer(Status(0, "OTP sent to the registered mobile number"), Row("RefNo", refNo.ToString(), "Mobile", investor("Mobile")))
     End Function
 
     Private Function AssociateFolios(ByVal p As Params) As List(Of DataTable)
@@ -385,9 +386,8 @@ Public Module Procedures
         Insert("Redemptions", "IHNo", ihNo, "Fund", h.Fund, "Folio", h.Folio, "Scheme", h.Scheme, "Plan", h.Plan, "Option", h.Option,
                "Units", units.Value.ToString("0.000", Invariant), "UserId", p("i_Userid"), "TrnDate", p.Value("i_TrnDate"), "BankAccount", p("i_bnkacno"))
         RecordTransaction(h.Fund, h.Folio, h.Scheme, h.Plan, h.Option, p.Value("i_TrnDate"), "Redemption", -units.Value, nav)
-        Dim t = Table("IHNo", "Units", "Amount")
-        t.Rows.Add(ihNo.ToString(), units.Value.ToString("0.000", Invariant), (units.Value * nav).ToString("0.00", Invariant))
-        Return Answer(Status(0, "Redemption recorded"), t)
+        Return Answer(Status(0, "Redemption recorded"), Row("IHNo", ihNo.ToString(), "Units", units.Value.ToString("0.000", Invariant),
+                                                            "Amount", (units.Value * nav).ToString("0.00", Invariant)))
     End Function
 
     ' The target scheme is the fund's own: the switch carries the target fund as one character.
@@ -408,9 +408,8 @@ Public Module Procedures
         RecordTransaction(h.Fund, h.Folio, h.Scheme, h.Plan, h.Option, p.Value("i_TrnDate"), "Switch Out", -units.Value, nav)
         RecordTransaction(h.Fund, targetFolio, CStr(target("Scheme")), CStr(target("Plan")), p("i_Toption"), p.Value("i_TrnDate"), "Switch In",
                           units.Value * nav / targetNav, targetNav)
-        Dim t = Table("SwitchNo", "Units", "Amount")
-        t.Rows.Add(switchNo.ToString(), units.Value.ToString("0.000", Invariant), (units.Value * nav).ToString("0.00", Invariant))
-        Return Answer(Status(0, "Switch recorded"), t)
+        Return Answer(Status(0, "Switch recorded"), Row("SwitchNo", switchNo.ToString(), "Units", units.Value.ToString("0.000", Invariant),
+                                                        "Amount", (units.Value * nav).ToString("0.00", Invariant)))
     End Function
 
     ' Only the folio's email: GetData reads it from the first table.
@@ -424,9 +423,7 @@ Public Module Procedures
         Insert("SmsLog", "SmsNo", smsNo, "Fund", p("i_Fund"), "Folio", p("i_Folio"), "TrNo", p("i_TrNo"), "TrType", p("i_TrType"),
                "IHNo", p("i_IHNo"), "MobileNo", p("i_MobileNo"), "Otp", p("i_OtpNo"), "Message", p("i_Msg"))
         Program.Log("SMS to " & p("i_MobileNo") & ": " & p("i_Msg"))
-        Dim t = Table("SmsNo")
-        t.Rows.Add(smsNo.ToString())
-        Return Answer(Status(0, "SMS recorded"), t)
+        Return Answer(Status(0, "SMS recorded"), Row("SmsNo", smsNo.ToString()))
     End Function
 
     ' Records the update the XML describes: its root names the kind, its child elements the fields.
@@ -440,17 +437,13 @@ Public Module Procedures
         Dim updateNo = NextNumber("GenericUpdates", "UpdateNo", 900001)
         Insert("GenericUpdates", "UpdateNo", updateNo, "Kind", update.Name.LocalName,
                "Fields", String.Join(";", update.Elements().Select(Function(e) e.Name.LocalName & "=" & e.Value)), "Xml", p("Param"))
-        Dim t = Table("UpdateNo", "Kind")
-        t.Rows.Add(updateNo.ToString(), update.Name.LocalName)
-        Return Answer(Status(0, "Update recorded"), t)
+        Return Answer(Status(0, "Update recorded"), Row("UpdateNo", updateNo.ToString(), "Kind", update.Name.LocalName))
     End Function
 
     Private Function NextStatementRefNo(ByVal p As Params) As List(Of DataTable)
         Dim refNo = NextNumber("StatementRefNos", "RefNo", 300001)
         Insert("StatementRefNos", "RefNo", refNo)
-        Dim t = Table("RefNo")
-        t.Rows.Add(refNo.ToString())
-        Return Answer(t)
+        Return Answer(Row("RefNo", refNo.ToString()))
     End Function
 
     Private Function RecordStatementRequest(ByVal p As Params) As List(Of DataTable)
@@ -459,9 +452,7 @@ Public Module Procedures
         Insert("Statements", "RefNo", p("i_Refno"), "Fund", p("i_Fund"), "Folio", p("i_Acno"), "Scheme", p("i_Sch"), "Plan", p("i_Pln"),
                "Option", p("i_Opt"), "FromDate", p.Value("i_Fromdt"), "ToDate", p.Value("i_Todt"), "Remarks", p("i_Remarks"),
                "Source", p("i_source"), "Branch", p("i_branch"), "Language", p("i_language"), "SoaType", p("i_soatype"))
-        Dim t = Table("refno")
-        t.Rows.Add(p("i_Refno"))
-        Return Answer(Status(0, "Statement request recorded"), t)
+        Return Answer(Status(0, "Statement request recorded"), Row("refno", p("i_Refno")))
     End Function
 #End Region
 #Region "Distributors"
