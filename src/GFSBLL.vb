@@ -185,16 +185,16 @@ Partial Public Class GFSBLL
             If ((Imei.ToUpper() = Userdata.ToUpper()) And (usernamedecode.ToUpper() = password.ToUpper())) Then
                 If (paramvalAry(2) = Nothing) Then
                     Return obj.GetErrorcode(104, " IMEI is empty")
-                ElseIf (obj1.Decode(paramvalAry(2).ToString()) = "") Then
+                ElseIf (obj1.Decode(dt.Rows(0)(paramvalAry(2).ToString())) = "") Then
                     Return obj.GetErrorcode(104, " IMEI is empty")
                 ElseIf (paramvalAry(3) = Nothing) Then
                     Return obj.GetErrorcode(104, " OS is empty")
-                ElseIf (obj1.Decode(paramvalAry(3).ToString()) = "") Then
+                ElseIf (obj1.Decode(dt.Rows(0)(paramvalAry(3).ToString())) = "") Then
                     Return obj.GetErrorcode(104, " OS is empty")
 
                 ElseIf (paramvalAry(4) = Nothing) Then
                     Return obj.GetErrorcode(104, " APK Version is empty")
-                ElseIf (obj1.Decode(paramvalAry(4).ToString()) = "") Then
+                ElseIf (obj1.Decode(dt.Rows(0)(paramvalAry(4).ToString())) = "") Then
                     Return obj.GetErrorcode(104, " APK Version is empty")
                 Else
                     Return obj.GetErrorcode(500, "Sucess")

@@ -370,7 +370,7 @@ Public Class SYVELINSmartService
         Return obj.Save_MobileSwitchDetails(jsonString, strarr, strParams)
     End Function
     Public Function GenerateOtp(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Folio As String, ByVal OtpPin As String, ByVal MobileNo As String, ByVal TranType As String) As String Implements IGFSSmartService.GenerateOtp
-        Dim strParams As String = "Adminusername,Adminpassword,OS,APKVer,Fund,Folio,OtpPin,MobileNo,TranType"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Folio,OtpPin,MobileNo,TranType"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"
@@ -381,7 +381,7 @@ Public Class SYVELINSmartService
     ''' request part.
     ''' </summary>
     Public Function InsertGenericUpdates(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, xmlParams As String) As String Implements IGFSSmartService.InsertGenericUpdates
-        Dim strParams As String = "Adminusername,Adminpassword,OS,APKVer,Fund,xmlParams"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,xmlParams"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"

@@ -50,10 +50,14 @@ Public Class HostTests
     End Sub
 
     <Theory>
-    <InlineData("wrong", "101")>
-    <InlineData("", "103")>
-    Public Sub BodyLoginChecksTheAdmin(ByVal password As String, ByVal expected As String)
-        Dim request = Fields("Adminpassword", password, "username", "nobody", "password", "x", "ReqBy", "I", "LoginMode", "P", "Token", "t")
+    <InlineData("Adminpassword", "wrong", "101")>
+    <InlineData("Adminpassword", "", "103")>
+    <InlineData("IMEI", "", "104")>
+    <InlineData("OS", "", "104")>
+    <InlineData("APKVer", "", "104")>
+    Public Sub BodyLoginChecksTheAdmin(ByVal field As String, ByVal value As String, ByVal expected As String)
+        Dim request = Fields("username", "nobody", "password", "x", "ReqBy", "I", "LoginMode", "P", "Token", "t")
+        request(field) = value
         Assert.Equal(expected, ErrorCode(Post("SYVELIN_Login1", request)))
     End Sub
 End Class
