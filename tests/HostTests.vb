@@ -37,27 +37,29 @@ Public Class HostTests
         End Using
     End Sub
 
-    <Theory>
-    <InlineData("Adminpassword", "wrong", "101")>
-    <InlineData("Adminpassword", "", "103")>
-    <InlineData("IMEI", "", "104")>
-    <InlineData("OS", "", "104")>
-    <InlineData("APKVer", "", "104")>
-    Public Sub TypedLoginChecksTheAdminAndTheDevice(ByVal field As String, ByVal value As String, ByVal expected As String)
+    ' The admin and device checks of both admin-check functions: a field, its value, the code.
+    Public Shared ReadOnly AdminAndDeviceCases As New TheoryData(Of String, String, String) From {
+        {"Adminpassword", "wrong", "101"},
+        {"Adminpassword", "", "103"},
+        {"IMEI", "", "104"},
+        {"OS", "", "104"},
+        {"APKVer", "", "104"}}
+
+    Private Shared Function LoginRequest(ByVal field As String, ByVal value As String) As Dictionary(Of String, String)
         Dim request = Fields("username", "nobody", "password", "x", "ReqBy", "I", "LoginMode", "P", "Token", "t")
         request(field) = value
-        Assert.Equal(expected, ErrorCode(PostTyped("SYVELIN_Login", request)))
+        Return request
+    End Function
+
+    <Theory>
+    <MemberData(NameOf(AdminAndDeviceCases))>
+    Public Sub TypedLoginChecksTheAdminAndTheDevice(ByVal field As String, ByVal value As String, ByVal expected As String)
+        Assert.Equal(expected, ErrorCode(PostTyped("SYVELIN_Login", LoginRequest(field, value))))
     End Sub
 
     <Theory>
-    <InlineData("Adminpassword", "wrong", "101")>
-    <InlineData("Adminpassword", "", "103")>
-    <InlineData("IMEI", "", "104")>
-    <InlineData("OS", "", "104")>
-    <InlineData("APKVer", "", "104")>
+    <MemberData(NameOf(AdminAndDeviceCases))>
     Public Sub BodyLoginChecksTheAdmin(ByVal field As String, ByVal value As String, ByVal expected As String)
-        Dim request = Fields("username", "nobody", "password", "x", "ReqBy", "I", "LoginMode", "P", "Token", "t")
-        request(field) = value
-        Assert.Equal(expected, ErrorCode(Post("SYVELIN_Login1", request)))
+        Assert.Equal(expected, ErrorCode(Post("SYVELIN_Login1", LoginRequest(field, value))))
     End Sub
 End Class
