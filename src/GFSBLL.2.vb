@@ -78,6 +78,7 @@ Partial Public Class GFSBLL
             ' Exceptions are answered as error 115 carrying the exception message. The failure is
             ' then logged like any other error, against the request row in dsreq.
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, CDate(Date.Now.ToString()), methodname, responsestring)
             Return response
@@ -150,6 +151,7 @@ Partial Public Class GFSBLL
             ' Exceptions here are built with GetErrorcode_refno and a fixed reference, while the
             ' other methods use GetErrorcode.
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode_refno(115, ex.Message, "1111")))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             WriteLog(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), response, CDate(Date.Now.ToString()), methodname, responsestring)
             Return response
         End Try
@@ -209,6 +211,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, CDate(Date.Now.ToString()), methodname, responsestring)
             Return response
@@ -234,7 +237,7 @@ Partial Public Class GFSBLL
             If Not responsestring = "" Then
                 Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
-                    If Not responsestring = "" Then
+                    If Not CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())) = "" Then
                         ' The first row of the request body must carry encoded Fund and PAN
                         ' fields. The request row's KMR_Slno is passed as it is, not decoded.
                         encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())))
@@ -268,6 +271,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, CDate(Date.Now.ToString()), methodname, responsestring)
             Return response
@@ -287,7 +291,7 @@ Partial Public Class GFSBLL
             If Not responsestring = "" Then
                 Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
-                    If Not responsestring = "" Then
+                    If Not CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())) = "" Then
                         encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())))
                         If encDataset.Tables(0).Rows(0)("Error_Code").ToString = "0" Then
                             serialize = New JavaScriptSerializer
@@ -319,6 +323,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, CDate(Date.Now.ToString()), methodname, responsestring)
             Return response

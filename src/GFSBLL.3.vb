@@ -45,7 +45,7 @@ Partial Public Class GFSBLL
                 End If
             End Using
         Catch ex As Exception
-
+            Return "failed"
         Finally
 
         End Try
@@ -121,6 +121,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Me.Fundparam, Me.responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Me.Fundparam, "", Me.responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, System.DateTime.Now.ToString, methodname, Me.responsestring)
             Return (response)
@@ -169,6 +170,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Me.Fundparam, Me.responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Me.Fundparam, "", Me.responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, System.DateTime.Now.ToString, methodname, Me.responsestring)
             Return (response)
@@ -218,6 +220,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Me.Fundparam, Me.responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Me.Fundparam, "", Me.responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, System.DateTime.Now.ToString, methodname, Me.responsestring)
             Return (response)
@@ -268,6 +271,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Me.Fundparam, Me.responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Me.Fundparam, "", Me.responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0)("KMR_Slno").ToString(), response, System.DateTime.Now.ToString, methodname, Me.responsestring)
             Return (response)

@@ -64,6 +64,8 @@ Partial Public Class GFSBLL
                         encDataset = PreparereturnDataSet("0", "Success", "N", filepath)
 
                     End If
+                Else
+                    encDataset = chklstdataset
                 End If
                 If encDataset.Tables(0).Rows(0).Item("Error_Code").ToString() = "0" Then
                     serialize = New JavaScriptSerializer()
@@ -88,6 +90,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, DateTime.Now.ToString, methodname, responsestring)
             Return response
@@ -145,7 +148,7 @@ Partial Public Class GFSBLL
                         logoflag = True
                         Dim b() As Byte = ws.Print_AccountStatement(fund, refno1, todate, acno, bName, branch, otherbranch, logoflag, LicTermFlag, sort, det, pwd, scheme, plan)
                         If (System.Convert.ToString(b) = "") Then
-                            encDataset = PreparereturnDataSet("0", "Success", "N", "Invalid file")
+                            encDataset = PreparereturnDataSet("1", "Invalid file", "N", "")
                         ElseIf (b.Length > 0) Then
                             Dim x1 As Integer
                             Dim fs As FileStream
@@ -166,6 +169,8 @@ Partial Public Class GFSBLL
                             filepath = "https://statements.example/SYVELINApi/AcStatement/" & Path.GetFileName(strArr(UBound(strArr)))
                             encDataset = PreparereturnDataSet("0", "Success", "N", filepath)
                         End If
+                    Else
+                        encDataset = ds
                     End If
                     If encDataset.Tables(0).Rows(0).Item("Error_Code").ToString() = "0" Then
                         serialize = New JavaScriptSerializer()
@@ -192,6 +197,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, DateTime.Now.ToString, methodname, responsestring)
             Return response
@@ -269,6 +275,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, DateTime.Now.ToString, methodname, responsestring)
             Return response
@@ -313,6 +320,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, DateTime.Now.ToString, methodname, responsestring)
             Return response

@@ -69,6 +69,7 @@ Partial Public Class GFSBLL
             ' error built by GetErrorcode with the exception message, instead of propagating.
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
             ' An exception thrown here or in WriteLog is not caught inside this method.
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return response
@@ -116,6 +117,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return response
@@ -162,6 +164,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return response
@@ -208,6 +211,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return response
@@ -256,6 +260,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return response
@@ -303,6 +308,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return response

@@ -15,13 +15,13 @@ Public Partial Class GFSBLL
     ''' </summary>
     Public Function fnGetAgentDetails(ByVal paramstr As String, ByVal paramvalAry As String(), ByVal paramtext As String) As String
         Try
-            ' The first row of paramstr must hold Fund and AgentCode, each passed through
-            ' obj1.Decode. Any further rows are ignored.
-            Dim dt As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(paramstr)
             ' This is set before the checks so the catch block can log the method name and
             ' request.
             methodname = "fnGetAgentDetails"
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
+            ' The first row of paramstr must hold Fund and AgentCode, each passed through
+            ' obj1.Decode. Any further rows are ignored.
+            Dim dt As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(paramstr)
             ' An empty request string skips every branch, so the function returns Nothing without
             ' writing a log entry.
             If Not responsestring = "" Then
@@ -79,9 +79,9 @@ Public Partial Class GFSBLL
     ''' </summary>
     Public Function fnGetBrokerDetailsByFolio(ByVal paramstr As String, ByVal paramvalAry As String(), ByVal paramtext As String) As String
         Try
-            Dim dt As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(paramstr)
             methodname = "fnGetBrokerDetailsByFolio"
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
+            Dim dt As DataTable = Newtonsoft.Json.JsonConvert.DeserializeObject(Of DataTable)(paramstr)
             If Not responsestring = "" Then
                 Dim ds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If ds.Tables(0).Rows(0).Item("Error_Code").ToString() = "500" And ds.Tables(0).Rows(0).Item("Error_Message").ToString() = "Sucess" Then

@@ -47,6 +47,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)
@@ -114,6 +115,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)
@@ -164,6 +166,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)
@@ -176,7 +179,7 @@ Partial Public Class GFSBLL
     Function BGetemailOtp(ByVal paramstr As String, ByVal paramvalAry() As String, ByVal paramtext As String) As String Implements ILorveRix.BGetemailOtp
         Try
             Dim dt As DataTable = JsonConvert.DeserializeObject(Of DataTable)(paramstr)
-            methodname = "GetForgotUsername_new"
+            methodname = "GetemailOtp"
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
             Dim serialize As JavaScriptSerializer
             Dim response As String
@@ -193,6 +196,7 @@ Partial Public Class GFSBLL
             Dim strQuery2 As String = String.Empty
             Dim dsreq As New DataSet
             dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
+            Me.dsreq = dsreq
             Userdata = ConfigurationManager.AppSettings.Get("username").ToString()
             pass = ConfigurationManager.AppSettings.Get("password").ToString()
             decryptedString = TamperProofStringDecode(pass, "<DECODE_KEY>")
@@ -201,7 +205,7 @@ Partial Public Class GFSBLL
 
             If responsestring <> "" Then
                 Dim dsadmin_imei As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
-                If dsadmin_imei.Tables(0).Rows(0).Item("Error_Code").ToString = "500" And dsadmin_imei.Tables(0).Rows(0).Item("Error_Message").ToString = "Sucess" Then encDataset = obj.fnEmailOTP_New(dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("Fund").ToString)), obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("email").ToString)), obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("otp").ToString)), obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("NRIC").ToString)))
+                If dsadmin_imei.Tables(0).Rows(0).Item("Error_Code").ToString = "500" And dsadmin_imei.Tables(0).Rows(0).Item("Error_Message").ToString = "Sucess" Then encDataset = obj.fnEmailOTP_New(dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("Fund").ToString)), obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("email").ToString)), obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("otp").ToString)), obj1.Decode(System.Web.HttpUtility.UrlEncode(dt.Rows(0).Item("NRIC").ToString))) Else encDataset = dsadmin_imei
 
                 If encDataset.Tables(0).Rows(0).Item("Error_Code").ToString = "0" Then
                     serialize = New JavaScriptSerializer()
@@ -219,6 +223,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)
@@ -296,6 +301,7 @@ Partial Public Class GFSBLL
         Catch ex As Exception
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)

@@ -580,7 +580,7 @@ Public Class GetData
                     Dim deliverystatus As String = Nothing
                     email = System.Web.HttpUtility.UrlDecode(email)
                     ds = fnCheckEmail_New(Reqno, Fund, email, otp, NRIC)
-                    If ds.Tables(0).Rows(0)("Error_code") = "0" And ds.Tables(1).Rows(0)("Flg") = "Y" Then
+                    If ds.Tables(0).Rows(0)("Error_code") = "0" AndAlso ds.Tables(1).Rows(0)("Flg") = "Y" Then
                         Dim client As SmtpClient = New SmtpClient()
                         client.Host = ConfigurationManager.AppSettings("Server").ToString
                         client.Credentials = New NetworkCredential(ConfigurationManager.AppSettings("smtpUserName").ToString, ConfigurationManager.AppSettings("smtpPassword").ToString)
@@ -1423,9 +1423,9 @@ Public Class GetData
         End Try
     End Function
     ' Mobile -Changes for Switch Process
-    Function fn_Save_MobileSwitchData(ByVal Reqno As String, ByVal Fund As String, ByVal Scheme As Char, ByVal Plan As Char, ByVal Opt As Char, _
+    Function fn_Save_MobileSwitchData(ByVal Reqno As String, ByVal Fund As String, ByVal Scheme As String, ByVal Plan As String, ByVal Opt As Char, _
                                      ByVal Acno As Integer, ByVal RedFlg As Char, ByVal UntAmtFlg As Char, ByVal UntAmtValue As Single, _
-                                     ByVal TFund As Char, ByVal TScheme As Char, ByVal TPlan As Char, ByVal TOpt As Char, ByVal TAcno As Integer, _
+                                     ByVal TFund As String, ByVal TScheme As String, ByVal TPlan As String, ByVal TOpt As Char, ByVal TAcno As Integer, _
                                      ByVal Agent As String, ByVal UserId As String, ByVal Tpin As String, ByVal Mstatus As String, ByVal Fname As String, ByVal Mname As String, _
                                      ByVal Lname As String, ByVal PangNo As String, ByVal MapinId As String, ByVal Entby As String, ByVal TrnDate As Date, _
                                      ByVal EUINNo As String, ByVal EUINFlag As Char, ByVal OldIhno As Integer, ByVal SubBroker As String, ByVal SubBrokerArn As String, _
@@ -1597,7 +1597,7 @@ Public Class GetData
                         If ds.Tables.Count > 1 Then
                             ds.Tables(0).TableName = "Dtinformation"
                             ds.Tables(1).TableName = "DtData"
-                        Else
+                        ElseIf ds.Tables.Count > 0 Then
                             ds.Tables(0).TableName = "Dtinformation"
                         End If
                         Return ds

@@ -71,7 +71,7 @@ Public Class SYVELINSmartService
         Return obj.GetUserLoginnew_v17_1(jsonstr, strarr, strParams)
     End Function
     Public Function GetTrxnDatabyFund(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal UID As String) As String Implements IGFSSmartService.GetTrxnDatabyFund
-        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,username,password,ReqBy,LoginMode"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UID"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"
@@ -110,7 +110,7 @@ Public Class SYVELINSmartService
         Return obj.BPrimaryPANUpdate(jsonstr, strarr, strParams)
     End Function
     Public Function GetForgotPassword_new(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal emailid As String, ByVal OTP As String) As String Implements IGFSSmartService.GetForgotPassword_new
-        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,PAN,Userid"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,emailid,OTP"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"
@@ -201,8 +201,8 @@ Public Class SYVELINSmartService
         Return obj.BPortfolioInvestmentDetails(jsonstr, strarr, strParams)
     End Function
     Public Function GetAccountStatement(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal ACno As String, ByVal Scheme As String, ByVal Plan As String, ByVal [Option] As String, ByVal Userid As String, ByVal FrmDt As String, ByVal ToDt As String, ByVal Remarks As String, ByVal Detail As String, ByVal Refno As String, ByVal RequestedBy As String, ByVal IdProof As String, ByVal IDproofSubmitted As String, ByVal Source As String, ByVal MacId As String, ByVal MacIp As String, ByVal Branch As String, ByVal Language As String, ByVal SOAtype As String) As String Implements IGFSSmartService.GetAccountStatement
-        ' The name list spells Option with its brackets, exactly as it appears in the signature.
-        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,ACno,Scheme,Plan,[Option],Userid,FrmDt,ToDt,Remarks,Detail,Refno,RequestedBy,IdProof,IDproofSubmitted,Source,MacId,MacIp,Branch,Language,SOAtype"
+        ' The name list spells Option as the body's key, without the brackets the signature needs.
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,ACno,Scheme,Plan,Option,Userid,FrmDt,ToDt,Remarks,Detail,Refno,RequestedBy,IdProof,IDproofSubmitted,Source,MacId,MacIp,Branch,Language,SOAtype"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"
@@ -241,7 +241,7 @@ Public Class SYVELINSmartService
         Return obj.BDeassociate(jsonstr, strarr, strParams)
     End Function
     Public Function FolioByMobile(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal UserId As String, ByVal Mobile As String, ByVal PIN As String) As String Implements IGFSSmartService.FolioByMobile
-        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UserId,Mobile"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UserId,Mobile,PIN"
         Dim strarr() As String = strParams.Split(",")
         Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
         jsonstr = "[" + jsonstr + "]"
@@ -346,7 +346,7 @@ Public Class SYVELINSmartService
     ''' </summary>
     Public Function RedemptionSave(ByVal Adminusername As String,
      ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Scheme As String, ByVal Plan As String, ByVal Opt As String, ByVal Acno As Int32, ByVal RedFlg As String, ByVal UntAmtFlg As String, ByVal UntAmtValue As Single, ByVal UserId As String, ByVal Tpin As String, ByVal Mstatus As String, ByVal Fname As String, ByVal Mname As String, ByVal Lname As String, ByVal CutTime As String, ByVal PangNo As String, ByVal IP As String, ByVal TrnDate As Date, ByVal BnkAcName As String, ByVal BnkAcNo As String, ByVal BnkIfsc As String, ByVal BnkAccType As String, ByVal BnkAdd1 As String, ByVal BnkAdd2 As String, ByVal BnkAdd3 As String, ByVal BnkCity As String, ByVal BnkPin As String, ByVal MicrCode As String, ByVal OldIhno As Int32, ByVal InvDistFlag As String, ByVal ErrNo As Int32, ByVal ErrMsg As String, ByVal MultiBankDet As String, ByVal InstaRedFlg As String, ByVal ARNCode As String, ByVal loadoverride As String, ByVal overridepercentage As String, ByVal riskscore As String, ByVal risktolerance As String, ByVal SAFreviewdate As Date, ByVal SAFreviewrequired As String) As String Implements IGFSSmartService.RedemptionSave
-        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,Opt,Acno,RedFlg,UntAmtFlg,UntAmtValue,UserId,Tpin,Mstatus,FnameMname,Lname,CutTime,PangNo,IP,TrnDate,BnkAcName,BnkAcNo,BnkIfsc,BnkAccType,BnkAdd1,BnkAdd2,BnkAdd3,BnkCity,BnkPin,MicrCode,OldIhnoInvDistFlag,ErrNo,ErrMsg,MultiBankDet,InstaRedFlg,ARNCode,loadoverride,overridepercentage,riskscore,risktolerance,SAFreviewdate,SAFreviewrequired"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,Opt,Acno,RedFlg,UntAmtFlg,UntAmtValue,UserId,Tpin,Mstatus,Fname,Mname,Lname,CutTime,PangNo,IP,TrnDate,BnkAcName,BnkAcNo,BnkIfsc,BnkAccType,BnkAdd1,BnkAdd2,BnkAdd3,BnkCity,BnkPin,MicrCode,OldIhno,InvDistFlag,ErrNo,ErrMsg,MultiBankDet,InstaRedFlg,ARNCode,loadoverride,overridepercentage,riskscore,risktolerance,SAFreviewdate,SAFreviewrequired"
         Dim strarr() As String = strParams.Split(",")
 
         ' Same decode-and-wrap steps as the other operations. Only the variable name differs.
@@ -361,7 +361,7 @@ Public Class SYVELINSmartService
     ''' </summary>
     Public Function SwitchSave(ByVal Adminusername As String,
     ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Scheme As Char, ByVal Plan As Char, ByVal Opt As Char, ByVal Acno As Int32, ByVal RedFlg As Char, ByVal UntAmtFlg As Char, ByVal UntAmtValue As Single, ByVal TFund As Char, ByVal TScheme As Char, ByVal TPlan As Char, ByVal TOpt As Char, ByVal TAcno As Int32, ByVal Agent As String, ByVal UserId As String, ByVal Tpin As String, ByVal Mstatus As String, ByVal Fname As String, ByVal Mname As String, ByVal Lname As String, ByVal PangNo As String, ByVal MapinId As String, ByVal Entby As String, ByVal TrnDate As Date, ByVal EUINNo As String, ByVal EUINFlag As Char, ByVal OldIhno As Int32, ByVal SubBroker As String, ByVal SubBrokerArn As String, ByVal EuinCode As String, ByVal EuinValid As String, ByVal InvDistFlag As String, ByVal IMEINO As String, ByVal ErrNo As Int32, ByVal ErrMsg As String, ByVal loadoverride As String, ByVal overridepercentage As String, ByVal riskscore As String, ByVal risktolerance As String, ByVal SAFreviewdate As Date, ByVal SAFreviewrequired As String) As String Implements IGFSSmartService.SwitchSave
-        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,Opt,Acno,RedFlg,UntAmtFlg,UntAmtValue,TFund,TScheme,TPlan,TOpt,TAcno,Agent,UserId,Tpin,Mstatus,Fname,Mname,Lname,PangNo,MapinId,Entby,TrnDate,EUINNo,EUINFlagOldIhno,SubBroker,SubBrokerArn,EuinCode,EuinValid,InvDistFlag,ErrNo,ErrMsg,loadoverride,overridepercentage,riskscore,risktolerance,SAFreviewdate,SAFreviewrequired"
+        Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,Opt,Acno,RedFlg,UntAmtFlg,UntAmtValue,TFund,TScheme,TPlan,TOpt,TAcno,Agent,UserId,Tpin,Mstatus,Fname,Mname,Lname,PangNo,MapinId,Entby,TrnDate,EUINNo,EUINFlag,OldIhno,SubBroker,SubBrokerArn,EuinCode,EuinValid,InvDistFlag,IMEINO,ErrNo,ErrMsg,loadoverride,overridepercentage,riskscore,risktolerance,SAFreviewdate,SAFreviewrequired"
         Dim strarr() As String = strParams.Split(",")
 
         Dim jsonString As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()

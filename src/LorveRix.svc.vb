@@ -69,10 +69,11 @@ Partial Public Class GFSBLL
         Catch ex As Exception
 
             serialize = New JavaScriptSerializer()
-            ' Any exception becomes error code 115 carrying the exception message. This path reads
-            ' dsreq and responsestring as they were last assigned.
+            ' Any exception becomes error code 115 carrying the exception message. A request that
+            ' failed before its "REQ" row was written is logged here first.
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
 
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)
@@ -121,6 +122,7 @@ Partial Public Class GFSBLL
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
 
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)
             Return (response)
@@ -168,6 +170,7 @@ Partial Public Class GFSBLL
             serialize = New JavaScriptSerializer()
             response = serialize.Serialize(ToDictionary(obj.GetErrorcode(115, ex.Message)))
 
+            If dsreq.Tables.Count = 0 Then dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             respDataset = obj.SmartService_InserLogRequest(Fundparam, "", responsestring, dsreq.Tables(0).Rows(0).Item("KMR_Slno").ToString, "RES", "N")
 
             WriteLog(respDataset.Tables(0).Rows(0).Item("KMR_Slno").ToString, response, Date.Now.ToString, methodname, responsestring)

@@ -136,5 +136,8 @@ Public Class AccountTests
 
         Dim mismatch = Post("GetemailOtp", Fields("email", "vikram@example.com", "otp", otp, "NRIC", "S1234567A"))
         Assert.NotEqual("0", ErrorCode(mismatch))
+
+        Dim wrongAdmin = Post("GetemailOtp", Fields("Adminpassword", "wrong", "email", "vikram@example.com", "otp", otp, "NRIC", "S7654321B"))
+        Assert.Equal("101", ErrorCode(wrongAdmin))
     End Sub
 End Class

@@ -28,6 +28,8 @@ Public Class HostTests
         Dim body = "{""mailid"":""tester@example.com"",""teststr"":""" & teststr & """}"
         Assert.Equal("""done""", Send("Testmail", "mailid=x&teststr=x", body))
         Assert.NotNull(MailTo("tester@example.com", teststr))
+
+        Assert.Equal("""failed""", Send("Testmail", "mailid=x&teststr=x", "{""mailid"":"""",""teststr"":""x""}"))
     End Sub
 
     <Fact>
@@ -35,6 +37,38 @@ Public Class HostTests
         Using client As New WebClient
             client.DownloadString(Url.Replace("IGFSSmartService.svc", "513_T.aspx"))
         End Using
+    End Sub
+
+    ' A body that is not JSON fails before the request is logged; the catch block logs it and
+    ' answers 115.
+    <Theory>
+    <InlineData("GetTrxnDatabyFund")>
+    <InlineData("GetNAVGraph")>
+    <InlineData("InvestorRegistration")>
+    <InlineData("GetFundslistByNRIC")>
+    <InlineData("RegisterUser_Signup")>
+    <InlineData("GetAssetclass")>
+    <InlineData("GetMasterNewpur")>
+    <InlineData("PortfolioInvestmentDetails")>
+    <InlineData("GetAccountStatement")>
+    <InlineData("GetOnlinePIN")>
+    <InlineData("AssociateFolio")>
+    <InlineData("Deassociate")>
+    <InlineData("FolioByMobile")>
+    <InlineData("GetPrimaryNRIC")>
+    <InlineData("GetDistributorDetailsbyNRIC")>
+    <InlineData("TrxnDetailsforPeriod")>
+    <InlineData("SalesbyFund")>
+    <InlineData("PrimaryPANUpdate")>
+    <InlineData("GetForgotPassword_new")>
+    <InlineData("GetForgotUsername_new")>
+    <InlineData("GetemailOtp")>
+    <InlineData("ResetPassword")>
+    <InlineData("MonthlyAUM")>
+    <InlineData("Commissiondetails")>
+    <InlineData("AgentDownline")>
+    Public Sub ABodyThatIsNotJsonIsAnsweredWith115(ByVal operation As String)
+        Assert.Equal("115", ErrorCode(PostBody(operation, "not json")))
     End Sub
 
     ' The admin and device checks of both admin-check functions: a field, its value, the code.

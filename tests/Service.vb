@@ -50,7 +50,14 @@ Public Module Service
         For Each field In fields
             json(field.Key) = If(field.Key = "Token", field.Value, Enc(field.Value))
         Next
-        Return Parse(Send(operation, Query(operation, Nothing), json.ToString()))
+        Return PostBody(operation, json.ToString())
+    End Function
+
+    ''' <summary>
+    ''' Sends the body as it is and answers the operation's JSON.
+    ''' </summary>
+    Public Function PostBody(ByVal operation As String, ByVal body As String) As JObject
+        Return Parse(Send(operation, Query(operation, Nothing), body))
     End Function
 
     ''' <summary>

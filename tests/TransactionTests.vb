@@ -74,10 +74,11 @@ Public Class TransactionTests
         Assert.Contains("Investor: anita", text)
     End Sub
 
-    ' Right after a statement that succeeded, so that the answer is the refused request's own.
+    ' Right after a statement that succeeded, so that the answer is the refused request's own:
+    ' the data layer's 100.
     <Fact>
     Public Sub AccountStatementWithABadFromDateIsRefused()
         Assert.Equal("0", ErrorCode(Post("GetAccountStatement", Statement("2025-01-01"))))
-        Assert.NotEqual("0", ErrorCode(Post("GetAccountStatement", Statement("2025-13-45"))))
+        Assert.Equal("100", ErrorCode(Post("GetAccountStatement", Statement("2025-13-45"))))
     End Sub
 End Class

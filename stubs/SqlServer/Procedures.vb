@@ -390,23 +390,23 @@ Public Module Procedures
                                                             "Amount", (units.Value * nav).ToString("0.00", Invariant)))
     End Function
 
-    ' The target scheme is the fund's own: the switch carries the target fund as one character.
+    ' The target scheme is looked up in the target fund the switch names.
     Private Function SaveSwitch(ByVal p As Params) As List(Of DataTable)
         Dim h = HoldingOf(p("i_Ffund"), p("i_Facno"), p("i_Fscheme"), p("i_Fplan"), p("i_Foption"))
         If h Is Nothing Then Return Refuse(1, "No holding in this scheme for this folio")
-        Dim target = FindScheme(h.Fund, p("i_Tscheme"), p("i_Tplan"))
+        Dim target = FindScheme(p("i_Tfund"), p("i_Tscheme"), p("i_Tplan"))
         If target Is Nothing OrElse (Same(target("Scheme"), h.Scheme) AndAlso Same(target("Plan"), h.Plan)) Then Return Refuse(3, "Unknown target scheme")
         Dim nav = Number(Navs(h.Fund, h.Scheme, h.Plan).Last()("Nav"))
         Dim units = UnitsAsked(h, nav, p("i_RedFlg"), p("i_UntAmtFlg"), Number(p("i_UntAmtValue")))
         If units Is Nothing Then Return Refuse(2, "The switch asks for more than the holding")
-        Dim targetNav = Number(Navs(h.Fund, CStr(target("Scheme")), CStr(target("Plan"))).Last()("Nav"))
+        Dim targetNav = Number(Navs(CStr(target("Fund")), CStr(target("Scheme")), CStr(target("Plan"))).Last()("Nav"))
         Dim targetFolio = If(p("i_Tacno") = "" OrElse p("i_Tacno") = "0", h.Folio, p("i_Tacno"))
         Dim switchNo = NextNumber("Switches", "SwitchNo", 800001)
         Insert("Switches", "SwitchNo", switchNo, "Fund", h.Fund, "Folio", h.Folio, "Scheme", h.Scheme, "Plan", h.Plan, "Option", h.Option,
                "TargetFolio", targetFolio, "TargetScheme", target("Scheme"), "TargetPlan", target("Plan"), "TargetOption", p("i_Toption"),
                "Units", units.Value.ToString("0.000", Invariant), "UserId", p("i_Userid"), "Agent", p("i_Agent"), "TrnDate", p.Value("i_TrnDate"))
         RecordTransaction(h.Fund, h.Folio, h.Scheme, h.Plan, h.Option, p.Value("i_TrnDate"), "Switch Out", -units.Value, nav)
-        RecordTransaction(h.Fund, targetFolio, CStr(target("Scheme")), CStr(target("Plan")), p("i_Toption"), p.Value("i_TrnDate"), "Switch In",
+        RecordTransaction(CStr(target("Fund")), targetFolio, CStr(target("Scheme")), CStr(target("Plan")), p("i_Toption"), p.Value("i_TrnDate"), "Switch In",
                           units.Value * nav / targetNav, targetNav)
         Return Answer(Status(0, "Switch recorded"), Row("SwitchNo", switchNo.ToString(), "Units", units.Value.ToString("0.000", Invariant),
                                                         "Amount", (units.Value * nav).ToString("0.00", Invariant)))
