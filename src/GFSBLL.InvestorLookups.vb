@@ -29,7 +29,7 @@ Partial Public Class GFSBLL
             dsreq = obj.SmartService_InserLogRequest(Fundparam, responsestring, "", "", "REQ", "Y")
             ' The mail ID is decoded up front so that an empty result is answered with error 131
             ' and never reaches the lookup.
-            Dim encUID As String = CStr(obj1.Decode(mailid))
+            Dim encUID As String = obj1.Decode(mailid)
 
             ' When responsestring is empty, no branch returns. The function then ends with its
             ' default value, Nothing.
@@ -40,7 +40,7 @@ Partial Public Class GFSBLL
                 ' pair is serialized and sent back to the caller as the response.
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
                     If (Not encUID = "") Then
-                        encDataset = obj.getForgotUsernameData(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(Fund)), CStr(obj1.Decode(mailid)), CStr(obj1.Decode(Reqfrm)), CStr(obj1.Decode(ReqBy)), CStr(obj1.Decode(Errno)))
+                        encDataset = obj.getForgotUsernameData(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), obj1.Decode(Fund), obj1.Decode(mailid), obj1.Decode(Reqfrm), obj1.Decode(ReqBy), obj1.Decode(Errno))
                         ' Error_Code "0" marks success. That response log row is flagged "Y" and
                         ' no error log entry is written. Any other code is flagged "N" and is also
                         ' written through WriteLog.
@@ -101,7 +101,7 @@ Partial Public Class GFSBLL
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
             ' This log row is filed under the decoded Fund from the request body, not under
             ' Fundparam. The response log calls below use the same value.
-            dsreq = obj.SmartService_InserLogRequest(CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), responsestring, "", "", "REQ", "Y")
+            dsreq = obj.SmartService_InserLogRequest(obj1.Decode(dt.Rows(0)("Fund").ToString()), responsestring, "", "", "REQ", "Y")
 
             If Not responsestring = "" Then
                 ' This overload also receives the deserialized request table, while
@@ -111,7 +111,7 @@ Partial Public Class GFSBLL
 
                     ' The KMR_Slno is passed through Decode here, unlike the NAV and fund-list
                     ' calls, which pass it as it is.
-                    encDataset = obj.GetTxndataByFund(CStr(obj1.Decode(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString())), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("UID").ToString())))
+                    encDataset = obj.GetTxndataByFund(obj1.Decode(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString()), obj1.Decode(dt.Rows(0)("Fund").ToString()), obj1.Decode(dt.Rows(0)("UID").ToString()))
 
                     ' A result with a single table is treated as a failure even if its status row
                     ' reports success. This path writes the error log but adds no response log
@@ -120,12 +120,12 @@ Partial Public Class GFSBLL
                         If encDataset.Tables(0).Rows(0)("Error_Code").ToString = "0" Then
                             serialize = New JavaScriptSerializer
                             response = serialize.Serialize(ToDictionary(encDataset))
-                            respDataset = obj.SmartService_InserLogRequest(CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "Y")
+                            respDataset = obj.SmartService_InserLogRequest(obj1.Decode(dt.Rows(0)("Fund").ToString()), "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "Y")
                             Return response
                         ElseIf encDataset.Tables(0).Rows(0)("Error_Code").ToString <> "0" Then
                             serialize = New JavaScriptSerializer
                             response = serialize.Serialize(ToDictionary(encDataset))
-                            respDataset = obj.SmartService_InserLogRequest(CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
+                            respDataset = obj.SmartService_InserLogRequest(obj1.Decode(dt.Rows(0)("Fund").ToString()), "", responsestring, dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), "RES", "N")
                             WriteLog(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), response, CDate(Date.Now.ToString()), methodname, responsestring)
                             Return response
                         End If
@@ -177,7 +177,7 @@ Partial Public Class GFSBLL
                 Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
 
-                    encDataset = obj.Get_NAVGraph(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("Scheme").ToString())), CStr(obj1.Decode(dt.Rows(0)("Plan").ToString())), CStr(obj1.Decode(dt.Rows(0)("flag").ToString())))
+                    encDataset = obj.Get_NAVGraph(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), obj1.Decode(dt.Rows(0)("Fund").ToString()), obj1.Decode(dt.Rows(0)("Scheme").ToString()), obj1.Decode(dt.Rows(0)("Plan").ToString()), obj1.Decode(dt.Rows(0)("flag").ToString()))
                     ' A successful NAV result has more than one table. A single table is returned
                     ' as it is, and it is logged with "N" and through WriteLog.
                     If (encDataset.Tables.Count > 1) Then
@@ -237,10 +237,10 @@ Partial Public Class GFSBLL
             If Not responsestring = "" Then
                 Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
-                    If Not CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())) = "" Then
+                    If Not obj1.Decode(dt.Rows(0)("PAN").ToString()) = "" Then
                         ' The first row of the request body must carry encoded Fund and PAN
                         ' fields. The request row's KMR_Slno is passed as it is, not decoded.
-                        encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())))
+                        encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), obj1.Decode(dt.Rows(0)("Fund").ToString()), obj1.Decode(dt.Rows(0)("PAN").ToString()))
                         If encDataset.Tables(0).Rows(0)("Error_Code").ToString = "0" Then
                             serialize = New JavaScriptSerializer
                             response = serialize.Serialize(ToDictionary(encDataset))
@@ -291,8 +291,8 @@ Partial Public Class GFSBLL
             If Not responsestring = "" Then
                 Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dt)
                 If (validds.Tables(0).Rows(0)("Error_Code").ToString() = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess") Then
-                    If Not CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())) = "" Then
-                        encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), CStr(obj1.Decode(dt.Rows(0)("Fund").ToString())), CStr(obj1.Decode(dt.Rows(0)("PAN").ToString())))
+                    If Not obj1.Decode(dt.Rows(0)("PAN").ToString()) = "" Then
+                        encDataset = obj.GetFundslistByNRIC(dsreq.Tables(0).Rows(0)("KMR_Slno").ToString(), obj1.Decode(dt.Rows(0)("Fund").ToString()), obj1.Decode(dt.Rows(0)("PAN").ToString()))
                         If encDataset.Tables(0).Rows(0)("Error_Code").ToString = "0" Then
                             serialize = New JavaScriptSerializer
                             response = serialize.Serialize(ToDictionary(encDataset))

@@ -42,7 +42,7 @@ Public Class SYVELINSmartService
     ''' Reads the body directly into a DataTable; i, j and k are never read.
     ''' </summary>
     Public Function Testdata(i As Integer, j As Integer, k As Integer) As Integer Implements IGFSSmartService.Testdata
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         ' The brackets turn the single JSON object the app sends into a one-element array, which
         ' is the shape Newtonsoft's DataTable converter reads. For example, {"a":"1","b":"2"}
         ' becomes [{"a":"1","b":"2"}], a table with one row and columns a and b.
@@ -66,14 +66,14 @@ Public Class SYVELINSmartService
         ' The typed parameters are not used here. Only the decoded body is forwarded, so a value
         ' that is bound to a parameter but missing from the body never reaches the business layer.
         ' The body must be UTF-8, because it is decoded that way without checking.
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.GetUserLoginnew_v17_1(jsonstr, strarr, strParams)
     End Function
     Public Function GetTrxnDatabyFund(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal UID As String) As String Implements IGFSSmartService.GetTrxnDatabyFund
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UID"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.GetTrxnDatabyFund(jsonstr, strarr, strParams)
     End Function
@@ -83,14 +83,14 @@ Public Class SYVELINSmartService
     Public Function GetNAVGraph(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Scheme As String, ByVal Plan As String, ByVal flag As String) As String Implements IGFSSmartService.GetNAVGraph
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,flag"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.GetNAVGraph(jsonstr, strarr, strParams)
     End Function
     Public Function InvestorRegistration(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Fname As String, ByVal Lname As String, ByVal Mailid As String, ByVal Hintques As String, ByVal Hintans As String, ByVal Dob As String, ByVal Mobile As String, ByVal PAN As String, ByVal UserID As String, ByVal Passwd As String, ByVal Pin As String, ByVal Encflag As String, ByVal Dtdata As String, ByVal Cookie As String, ByVal Logindt As String, ByVal Lstlogindt As String, ByVal Pwdflag As String, ByVal Remarks As String, ByVal Errno As String) As String Implements IGFSSmartService.InvestorRegistration
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Fname,Lname,Mailid,Hintques,Hintans,Dob,Mobile,PAN,UserID,Passwd,Pin,Encflag,Dtdata,Cookie,Logindt,Lstlogindt,Pwdflag,Remarks,Errno"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.InvRegistration(jsonstr, strarr, strParams)
     End Function
@@ -98,21 +98,21 @@ Public Class SYVELINSmartService
     Public Function GetFundslistByNRIC(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal PAN As String) As String Implements IGFSSmartService.GetFundslistByNRIC
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,PAN"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetFundslistByNRIC(jsonstr, strarr, strParams)
     End Function
     Public Function PrimaryPANUpdate(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal PAN As String, ByVal Userid As String) As String Implements IGFSSmartService.PrimaryPANUpdate
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,PAN,Userid"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BPrimaryPANUpdate(jsonstr, strarr, strParams)
     End Function
     Public Function GetForgotPassword_new(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal emailid As String, ByVal OTP As String) As String Implements IGFSSmartService.GetForgotPassword_new
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,emailid,OTP"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetForgotPassword_New(jsonstr, strarr, strParams)
     End Function
@@ -122,7 +122,7 @@ Public Class SYVELINSmartService
         ' the same fields.
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,mailid,Reqfrm,ReqBy,Errno"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetForgotUsername_new(jsonstr, strarr, strParams)
 
@@ -137,7 +137,7 @@ Public Class SYVELINSmartService
         ' has to carry mailid.
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,mailid,otp,NRIC"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetemailOtp(jsonstr, strarr, strParams)
     End Function
@@ -149,14 +149,14 @@ Public Class SYVELINSmartService
         ' list for BResetPassword to find them.
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,newPassword,oldpassword,ReqBy"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BResetPassword(jsonstr, strarr, strParams)
     End Function
     Public Function Testmail(ByVal mailid As String, ByVal teststr As String) As String Implements IGFSSmartService.Testmail
         Dim strParams As String = "mailid,Adminpassword,teststr"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.Btestmaildb(jsonstr, strarr, strParams)
     End Function
@@ -165,7 +165,7 @@ Public Class SYVELINSmartService
         ' adding its name here, or the business layer will not look for it in the body.
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Fname,Lname,MailId,Hintqstn,HintAns,dob,mobile,userid,pwd,pan,Encflag,DtData,cookie,Logindt,Lastlogindt,PwdFlag,Remarks,Errno,Agent,DistFlag,NRIC"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BRegisterUser_Signup(jsonstr, strarr, strParams)
     End Function
@@ -175,7 +175,7 @@ Public Class SYVELINSmartService
     Public Function GetAssetclass(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Folio As String) As String Implements IGFSSmartService.GetAssetclass
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Folio"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetAssetclass(jsonstr, strarr, strParams)
     End Function
@@ -185,7 +185,7 @@ Public Class SYVELINSmartService
     Public Function GetMasterNewpur(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Opt As String, ByVal SchemeType As String, ByVal Plantype As String) As String Implements IGFSSmartService.GetMasterNewpur
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Opt,SchemeType,Plantype"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetMasterNewpur(jsonstr, strarr, strParams)
     End Function
@@ -196,7 +196,7 @@ Public Class SYVELINSmartService
     Public Function PortfolioInvestmentDetails(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Scheme As String, ByVal Plan As String, ByVal Opt As String, ByVal Folio As String) As String Implements IGFSSmartService.PortfolioInvestmentDetails
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,Opt,Folio"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BPortfolioInvestmentDetails(jsonstr, strarr, strParams)
     End Function
@@ -204,7 +204,7 @@ Public Class SYVELINSmartService
         ' The name list spells Option as the body's key, without the brackets the signature needs.
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,ACno,Scheme,Plan,Option,Userid,FrmDt,ToDt,Remarks,Detail,Refno,RequestedBy,IdProof,IDproofSubmitted,Source,MacId,MacIp,Branch,Language,SOAtype"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetAccountStatement(jsonstr, strarr, strParams)
     End Function
@@ -215,7 +215,7 @@ Public Class SYVELINSmartService
     Public Function GetOnlinePIN(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal PAN As String, ByVal Mobile As String, ByVal Relation As String) As String Implements IGFSSmartService.GetOnlinePIN
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,PAN,Mobile,Relation"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetOnlinePIN(jsonstr, strarr, strParams)
     End Function
@@ -226,7 +226,7 @@ Public Class SYVELINSmartService
     Public Function AssociateFolio(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Refno As String, ByVal OTP As String) As String Implements IGFSSmartService.AssociateFolio
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Refno,OTP"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BAssociateFolio(jsonstr, strarr, strParams)
     End Function
@@ -236,14 +236,14 @@ Public Class SYVELINSmartService
     Public Function Deassociate(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Folio As String) As String Implements IGFSSmartService.Deassociate
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Folio"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BDeassociate(jsonstr, strarr, strParams)
     End Function
     Public Function FolioByMobile(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal UserId As String, ByVal Mobile As String, ByVal PIN As String) As String Implements IGFSSmartService.FolioByMobile
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UserId,Mobile,PIN"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BFolioByMobile(jsonstr, strarr, strParams)
     End Function
@@ -253,7 +253,7 @@ Public Class SYVELINSmartService
     Public Function GetPrimaryNRIC(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal PAN As String, ByVal UserId As String) As String Implements IGFSSmartService.GetPrimaryNRIC
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,PAN,UserId"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetPrimaryNRIC(jsonstr, strarr, strParams)
     End Function
@@ -264,7 +264,7 @@ Public Class SYVELINSmartService
     Public Function GetDistributorDetailsbyNRIC(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal NRIC As String) As String Implements IGFSSmartService.GetDistributorDetailsbyNRIC
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UserId,NRIC"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BGetDistributorDetailsbyNRIC(jsonstr, strarr, strParams)
     End Function
@@ -274,7 +274,7 @@ Public Class SYVELINSmartService
     Public Function TrxnDetailsforPeriod(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal flag As String) As String Implements IGFSSmartService.TrxnDetailsforPeriod
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,UserId,flag"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BTrxnDetailsforPeriod(jsonstr, strarr, strParams)
     End Function
@@ -285,7 +285,7 @@ Public Class SYVELINSmartService
     Public Function SalesbyFund(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal Period1 As String, ByVal Period2 As String) As String Implements IGFSSmartService.SalesbyFund
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,Period1,Period2"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BSalesbyFund(jsonstr, strarr, strParams)
     End Function
@@ -295,7 +295,7 @@ Public Class SYVELINSmartService
     Public Function MonthlyAUM(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Userid As String, ByVal Period1 As String, ByVal Period2 As String) As String Implements IGFSSmartService.MonthlyAUM
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,Period1,Period2"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BMonthlyAUM(jsonstr, strarr, strParams)
     End Function
@@ -306,7 +306,7 @@ Public Class SYVELINSmartService
     Public Function Commissiondetails(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal UserID As String, ByVal Period1 As String, ByVal Period2 As String, ByVal Fimmno As String, ByVal Flag As String) As String Implements IGFSSmartService.Commissiondetails
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Userid,Period1,Period2,Fimmno,Flag"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BCommissiondetails(jsonstr, strarr, strParams)
     End Function
@@ -317,7 +317,7 @@ Public Class SYVELINSmartService
     Public Function AgentDownline(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Nric As String) As String Implements IGFSSmartService.AgentDownline
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Nric"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.BAgentDownline(jsonstr, strarr, strParams)
     End Function
@@ -327,7 +327,7 @@ Public Class SYVELINSmartService
         ' Same fields as the plain login list, with otp added at the end.
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,username,password,ReqBy,LoginMode,otp"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.GetUserLoginnew_v17_Ver1(jsonstr, strarr, strParams)
     End Function
@@ -335,7 +335,7 @@ Public Class SYVELINSmartService
     Public Function UpdateDeviceIMEI(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal username As String, ByVal invdstflag As String, ByVal Fund As String) As String Implements IGFSSmartService.UpdateDeviceIMEI
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,username,invdstflag,Fund"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.UpdateDeviceIMEI(jsonstr, strarr, strParams)
     End Function
@@ -350,7 +350,7 @@ Public Class SYVELINSmartService
         Dim strarr() As String = strParams.Split(",")
 
         ' Same decode-and-wrap steps as the other operations. Only the variable name differs.
-        Dim jsonString As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonString As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonString = "[" + jsonString + "]"
 
         Return obj.Save_MobileRedDetails(jsonString, strarr, strParams)
@@ -364,7 +364,7 @@ Public Class SYVELINSmartService
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Scheme,Plan,Opt,Acno,RedFlg,UntAmtFlg,UntAmtValue,TFund,TScheme,TPlan,TOpt,TAcno,Agent,UserId,Tpin,Mstatus,Fname,Mname,Lname,PangNo,MapinId,Entby,TrnDate,EUINNo,EUINFlag,OldIhno,SubBroker,SubBrokerArn,EuinCode,EuinValid,InvDistFlag,IMEINO,ErrNo,ErrMsg,loadoverride,overridepercentage,riskscore,risktolerance,SAFreviewdate,SAFreviewrequired"
         Dim strarr() As String = strParams.Split(",")
 
-        Dim jsonString As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonString As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonString = "[" + jsonString + "]"
 
         Return obj.Save_MobileSwitchDetails(jsonString, strarr, strParams)
@@ -372,7 +372,7 @@ Public Class SYVELINSmartService
     Public Function GenerateOtp(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Folio As String, ByVal OtpPin As String, ByVal MobileNo As String, ByVal TranType As String) As String Implements IGFSSmartService.GenerateOtp
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Folio,OtpPin,MobileNo,TranType"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.GenerateOTP(jsonstr, strarr, strParams)
     End Function
@@ -383,7 +383,7 @@ Public Class SYVELINSmartService
     Public Function InsertGenericUpdates(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, xmlParams As String) As String Implements IGFSSmartService.InsertGenericUpdates
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,xmlParams"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.fnInsertGenericUpdates(jsonstr, strarr, strParams)
     End Function
@@ -393,7 +393,7 @@ Public Class SYVELINSmartService
     Public Function AgentDetails(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal AgentCode As String) As String Implements IGFSSmartService.AgentDetails
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,AgentCode"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.fnGetAgentDetails(jsonstr, strarr, strParams)
     End Function
@@ -404,7 +404,7 @@ Public Class SYVELINSmartService
     Public Function BrokerDetailsByFolio(ByVal Adminusername As String, ByVal Adminpassword As String, ByVal IMEI As String, ByVal OS As String, ByVal APKVer As String, ByVal Fund As String, ByVal Folio As String) As String Implements IGFSSmartService.BrokerDetailsByFolio
         Dim strParams As String = "Adminusername,Adminpassword,IMEI,OS,APKVer,Fund,Folio"
         Dim strarr() As String = strParams.Split(",")
-        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())()).ToString()
+        Dim jsonstr As String = System.Text.Encoding.UTF8.GetString(OperationContext.Current.RequestContext.RequestMessage.GetBody(Of Byte())())
         jsonstr = "[" + jsonstr + "]"
         Return obj.fnGetBrokerDetailsByFolio(jsonstr, strarr, strParams)
     End Function
