@@ -198,7 +198,7 @@ Partial Public Class GFSBLL
                     Password = obj1.Decode(dt.Rows(0).Item("password").ToString)
                     ' The password goes through GetConvertedLogin before the lookup. Token is the
                     ' only field passed without Decode.
-                    encDataset = obj.GetUserData_New_Ver1("1111", obj1.Decode(dt.Rows(0).Item("fUND").ToString), Login, GetConvertedLogin(Password), obj1.Decode(dt.Rows(0).Item("ReqBy").ToString), obj1.Decode(dt.Rows(0).Item("IMEI").ToString), obj1.Decode(dt.Rows(0).Item("OS").ToString), obj1.Decode(dt.Rows(0).Item("LoginMode").ToString), dt.Rows(0).Item("Token").ToString, "0", obj1.Decode(dt.Rows(0).Item("otp").ToString))
+                    encDataset = obj.GetUserData_New_Ver1("1111", obj1.Decode(dt.Rows(0).Item("Fund").ToString), Login, GetConvertedLogin(Password), obj1.Decode(dt.Rows(0).Item("ReqBy").ToString), obj1.Decode(dt.Rows(0).Item("IMEI").ToString), obj1.Decode(dt.Rows(0).Item("OS").ToString), obj1.Decode(dt.Rows(0).Item("LoginMode").ToString), dt.Rows(0).Item("Token").ToString, "0", obj1.Decode(dt.Rows(0).Item("otp").ToString))
 
                     ' A result with one table is treated as a failure and logged. Success or "444"
                     ' can only come from a result with more than one table.

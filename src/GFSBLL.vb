@@ -35,35 +35,33 @@ Partial Public Class GFSBLL
     Public Shared Function Preparereqrespstring(ByVal methodname As String, ByVal paramvalAry As System.Array, ByVal paramtext As String) As String
         Dim paramvalue As String
 
-        Dim ary As Array = paramvalAry
-        Dim str1 As String = paramtext
-        Dim stramount As String()
-        Dim stramount1 As String
-        Dim stramount2 As String
+        Dim paramnames As String()
+        Dim suffix As String
+        Dim paramval As String
         Dim separators = New [Char](0) {","c} 'Split the string separated by commas 
 
-        stramount = str1.Split(separators)
-        stramount1 = ""
-        stramount2 = ""
+        paramnames = paramtext.Split(separators)
+        suffix = ""
+        paramval = ""
 
-        If stramount.Length = paramvalAry.Length Then
+        If paramnames.Length = paramvalAry.Length Then
             Dim i As Integer
-            For i = 0 To stramount.Length - 1
+            For i = 0 To paramnames.Length - 1
 
-                If i = stramount.Length - 1 Then
-                    stramount1 = ""
+                If i = paramnames.Length - 1 Then
+                    suffix = ""
                 End If
 
                 If paramvalAry(i) = Nothing Then
-                    stramount2 = ""
+                    paramval = ""
                 Else
-                    stramount2 = paramvalAry(i).ToString()
+                    paramval = paramvalAry(i).ToString()
 
                 End If
-                If stramount(i).ToLower().Contains("password") Then
-                    stramount2 = "****"
+                If paramnames(i).ToLower().Contains("password") Then
+                    paramval = "****"
                 End If
-                paramvalue = paramvalue & methodname & " : " & stramount(i).ToString & " : " & stramount2.ToString & stramount1
+                paramvalue = paramvalue & methodname & " : " & paramnames(i) & " : " & paramval & suffix
             Next
         Else
             paramvalue = ""
@@ -116,24 +114,24 @@ Partial Public Class GFSBLL
 
 
         Dim password As String = TamperProofStringDecode(pass, "TAMPER_PROOF_KEY_PLACEHOLDER")
-        Dim Imei As String
-        Dim usernamedecode As String
-        Imei = ""
-        usernamedecode = ""
+        Dim adminusername As String
+        Dim adminpassword As String
+        adminusername = ""
+        adminpassword = ""
 
         If paramvalAry(0) <> Nothing Then
-            Imei = obj1.Decode(paramvalAry(0).ToString())
+            adminusername = obj1.Decode(paramvalAry(0).ToString())
 
         End If
 
 
         If paramvalAry(1) <> Nothing Then
-            usernamedecode = obj1.Decode(paramvalAry(1).ToString())
+            adminpassword = obj1.Decode(paramvalAry(1).ToString())
 
         End If
 
-        If Imei <> "" And usernamedecode <> "" Then
-            If ((Imei.ToUpper() = Userdata.ToUpper()) And (usernamedecode.ToUpper() = password.ToUpper())) Then
+        If adminusername <> "" And adminpassword <> "" Then
+            If ((adminusername.ToUpper() = Userdata.ToUpper()) And (adminpassword.ToUpper() = password.ToUpper())) Then
                 If (paramvalAry(2) = Nothing) Then
                     Return obj.GetErrorcode(104, " IMEI is empty")
                 ElseIf (obj1.Decode(paramvalAry(2).ToString()) = "") Then
@@ -166,23 +164,23 @@ Partial Public Class GFSBLL
 
 
         Dim password As String = TamperProofStringDecode(pass, "TAMPER_PROOF_KEY_PLACEHOLDER")
-        Dim Imei As String
-        Dim usernamedecode As String
-        Imei = ""
-        usernamedecode = ""
+        Dim adminusername As String
+        Dim adminpassword As String
+        adminusername = ""
+        adminpassword = ""
 
         If paramvalAry(0) <> Nothing Then
-            Imei = obj1.Decode(dt.Rows(0)(paramvalAry(0).ToString()))
+            adminusername = obj1.Decode(dt.Rows(0)(paramvalAry(0).ToString()))
 
         End If
 
 
         If paramvalAry(1) <> Nothing Then
-            usernamedecode = obj1.Decode(dt.Rows(0)(paramvalAry(1).ToString()))
+            adminpassword = obj1.Decode(dt.Rows(0)(paramvalAry(1).ToString()))
         End If
 
-        If Imei <> "" And usernamedecode <> "" Then
-            If ((Imei.ToUpper() = Userdata.ToUpper()) And (usernamedecode.ToUpper() = password.ToUpper())) Then
+        If adminusername <> "" And adminpassword <> "" Then
+            If ((adminusername.ToUpper() = Userdata.ToUpper()) And (adminpassword.ToUpper() = password.ToUpper())) Then
                 If (paramvalAry(2) = Nothing) Then
                     Return obj.GetErrorcode(104, " IMEI is empty")
                 ElseIf (obj1.Decode(dt.Rows(0)(paramvalAry(2).ToString())) = "") Then
@@ -209,23 +207,23 @@ Partial Public Class GFSBLL
     End Function
 
     Public Function TamperProofStringDecode(ByVal value As String, ByVal key As String) As String
-        Dim str1 As String = ""
-        Dim str2 As String = ""
-        Dim str3 As String = ""
-        Dim mACTripleDES As New MACTripleDES
-        Dim mD5CryptoServiceProvider As New MD5CryptoServiceProvider
-        mACTripleDES.Key = mD5CryptoServiceProvider.ComputeHash(Encoding.UTF8.GetBytes(key))
+        Dim DecodedString As String = ""
+        Dim HashedDecodedString As String = ""
+        Dim DecodedHashValue As String = ""
+        Dim macHasher As New MACTripleDES
+        Dim md5Hasher As New MD5CryptoServiceProvider
+        macHasher.Key = md5Hasher.ComputeHash(Encoding.UTF8.GetBytes(key))
         Try
-            str1 = Encoding.UTF8.GetString(Convert.FromBase64String(value.Split(New [Char]() {"-"c})(0)))
-            str3 = Encoding.UTF8.GetString(Convert.FromBase64String(value.Split(New [Char]() {"-"c})(1)))
-            str2 = Encoding.UTF8.GetString(mACTripleDES.ComputeHash(Encoding.UTF8.GetBytes(str1)))
-            If str3 <> str2 Then
+            DecodedString = Encoding.UTF8.GetString(Convert.FromBase64String(value.Split(New [Char]() {"-"c})(0)))
+            DecodedHashValue = Encoding.UTF8.GetString(Convert.FromBase64String(value.Split(New [Char]() {"-"c})(1)))
+            HashedDecodedString = Encoding.UTF8.GetString(macHasher.ComputeHash(Encoding.UTF8.GetBytes(DecodedString)))
+            If DecodedHashValue <> HashedDecodedString Then
                 Throw New ArgumentException("Hash value does not match")
             End If
         Catch ex As Exception
             Return "invalid TamperProofString"
         End Try
-        Return str1
+        Return DecodedString
     End Function
 
     Public Function GetConvertedLogin(ByVal Value1 As String) As String
@@ -306,7 +304,7 @@ Partial Public Class GFSBLL
                 If dschkvalid.Tables(0).Rows(0)("Error_Code").ToString() = "500" And dschkvalid.Tables(0).Rows(0)("Error_Message").ToString() = "Sucess" Then
                     Dim username1 As String = obj1.Decode(dt.Rows(0)("username").ToString())
                     Dim pas As String = obj1.Decode(dt.Rows(0)("password").ToString())
-                    encDataset = obj.GetUserData_New_V17("1111", obj1.Decode(dt.Rows(0)("fUND").ToString()), username1, GetConvertedLogin(pas), obj1.Decode(dt.Rows(0)("ReqBy").ToString()), obj1.Decode(dt.Rows(0)("IMEI").ToString()), obj1.Decode(dt.Rows(0)("OS").ToString()), obj1.Decode(dt.Rows(0)("LoginMode").ToString()), dt.Rows(0)("Token").ToString(), "0")
+                    encDataset = obj.GetUserData_New_V17("1111", obj1.Decode(dt.Rows(0)("Fund").ToString()), username1, GetConvertedLogin(pas), obj1.Decode(dt.Rows(0)("ReqBy").ToString()), obj1.Decode(dt.Rows(0)("IMEI").ToString()), obj1.Decode(dt.Rows(0)("OS").ToString()), obj1.Decode(dt.Rows(0)("LoginMode").ToString()), dt.Rows(0)("Token").ToString(), "0")
                     If encDataset.Tables.Count > 1 Then
                         If encDataset.Tables(0).Rows(0)("Error_Code").ToString() = "0" Then
                             serialize = New JavaScriptSerializer

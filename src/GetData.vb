@@ -64,7 +64,7 @@ Public Class GetData
         objStreamWriter = File.AppendText(FILE_NAME)
 
         Dim err As New StringBuilder("")
-        err.Append("Error Date      :" & vbTab & CStr(Now) & vbCrLf)
+        err.Append("Error Date      :" & vbTab & Now & vbCrLf)
         err.Append("Module          :DATALAYER" & vbCrLf)
         err.Append("User Reqrefno   :" & Reqrefno & vbCrLf)
         err.Append("User Info       :" & ErrDesc & vbCrLf)
@@ -89,15 +89,15 @@ Public Class GetData
         Dim HashedDecodedString As String = ""
 
         Dim DecodedHashValue As String = ""
-        Dim MACTripleDES1 As New System.Security.Cryptography.MACTripleDES
-        Dim md5Hasher1 As New System.Security.Cryptography.MD5CryptoServiceProvider
+        Dim macHasher As New System.Security.Cryptography.MACTripleDES
+        Dim md5Hasher As New System.Security.Cryptography.MD5CryptoServiceProvider
 
-        MACTripleDES1.Key = md5Hasher1.ComputeHash((System.Text.Encoding.UTF8.GetBytes(key)))
+        macHasher.Key = md5Hasher.ComputeHash((System.Text.Encoding.UTF8.GetBytes(key)))
         Try
             DecodedString = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(value.Split("-")(0)))
             DecodedHashValue = System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(value.Split("-")(1)))
 
-            HashedDecodedString = System.Text.Encoding.UTF8.GetString(MACTripleDES1.ComputeHash(System.Text.Encoding.UTF8.GetBytes(DecodedString)))
+            HashedDecodedString = System.Text.Encoding.UTF8.GetString(macHasher.ComputeHash(System.Text.Encoding.UTF8.GetBytes(DecodedString)))
             If DecodedHashValue <> HashedDecodedString Then
                 Throw New ArgumentException("Hash value does not match")
             End If
