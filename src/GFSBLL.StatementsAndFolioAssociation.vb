@@ -58,8 +58,6 @@ Partial Public Class GFSBLL
 
                         Dim strArr As String()
                         strArr = Split(filepathnew, "\")
-
-                        strArr = Split(filepathnew, "\")
                         filepath = "https://statements.example/SYVELINApi/AcStatement/" & strArr(UBound(strArr))
                         encDataset = PreparereturnDataSet("0", "Success", "N", filepath)
 
@@ -100,11 +98,11 @@ Partial Public Class GFSBLL
     Function BGetAccountStatement(ByVal paramstr As String, ByVal paramvalAry As String(), ByVal paramtext As String) As String
 
         Dim InvestorDetailsList As DataTable
-        Dim fund, pan, todate, frmdate, remarks, detail, pwd, scheme, plan, macid, macip, branch, otherbranch, Language, SOAtype, sort, order As String
+        Dim fund, todate, frmdate, remarks, detail, pwd, scheme, plan, macid, macip, branch, otherbranch, Language, SOAtype, sort As String
         Dim acc As String
         Dim acno As Integer
         Dim det, logoflag, LicTermFlag As Boolean
-        Dim bName, scheme1, plan1, sort1, order1 As String
+        Dim bName As String
         Dim refno As Double
 
         Dim Option1, requestedby, IdProof, Idproofsubmitted, Source As String
@@ -163,8 +161,6 @@ Partial Public Class GFSBLL
                             fs.Write(b, 0, b.Length)
                             fs.Close()
                             Dim strArr As String()
-                            strArr = Split(filepathnew, "\")
-
                             strArr = Split(filepathnew, "\")
                             filepath = "https://statements.example/SYVELINApi/AcStatement/" & Path.GetFileName(strArr(UBound(strArr)))
                             encDataset = PreparereturnDataSet("0", "Success", "N", filepath)
