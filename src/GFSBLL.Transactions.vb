@@ -24,11 +24,11 @@ Partial Public Class GFSBLL
             ' When responsestring is empty, no branch runs and no Return is reached, so the
             ' function returns Nothing and writes no log entry.
             If Not responsestring = "" Then
-                Dim ds1 As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
                 ' Validation passes only when the code is "500" and the message is exactly
-                ' "Sucess", spelled as written here. And evaluates both sides, so ds1 must have a
+                ' "Sucess", spelled as written here. And evaluates both sides, so validds must have a
                 ' first row with both columns.
-                If ds1.Tables(0).Rows(0)("Error_Code").ToString = "500" And ds1.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
+                If validds.Tables(0).Rows(0)("Error_Code").ToString = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
 
                     ' Every value goes through obj1.Decode before it is saved. A column missing
                     ' from the first row throws and comes back as error 115. Date.Now is read
@@ -69,7 +69,7 @@ Partial Public Class GFSBLL
                     ' On a validation failure the validation result itself is serialized and
                     ' returned, not a save result.
                     serialize = New JavaScriptSerializer
-                    response = serialize.Serialize(ToDictionary(ds1))
+                    response = serialize.Serialize(ToDictionary(validds))
                     Me.WriteLog("1111", response, Date.Now.ToString, methodname, responsestring)
                     Return response
                 End If
@@ -95,8 +95,8 @@ Partial Public Class GFSBLL
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
 
             If Not responsestring = "" Then
-                Dim ds1 As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
-                If ds1.Tables(0).Rows(0)("Error_Code").ToString = "500" And ds1.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
+                If validds.Tables(0).Rows(0)("Error_Code").ToString = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
 
                     ' No server timestamp is passed here. TrnDate is taken from the request after
                     ' decoding.
@@ -131,7 +131,7 @@ Partial Public Class GFSBLL
                     End If
                 Else
                     serialize = New JavaScriptSerializer
-                    response = serialize.Serialize(ToDictionary(ds1))
+                    response = serialize.Serialize(ToDictionary(validds))
                     Me.WriteLog("1111", response, Date.Now.ToString, methodname, responsestring)
                     Return response
                 End If
@@ -155,8 +155,8 @@ Partial Public Class GFSBLL
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
 
             If Not responsestring = "" Then
-                Dim ds1 As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
-                If ds1.Tables(0).Rows(0)("Error_Code").ToString = "500" And ds1.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
+                If validds.Tables(0).Rows(0)("Error_Code").ToString = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
 
                     encDataset = obj.GenerateOtp("100", obj1.Decode(dtparam.Rows(0)("Fund").ToString), obj1.Decode(dtparam.Rows(0)("Folio").ToString), obj1.Decode(dtparam.Rows(0)("OtpPin").ToString), obj1.Decode(dtparam.Rows(0)("MobileNo").ToString), obj1.Decode(dtparam.Rows(0)("TranType").ToString))
 
@@ -186,7 +186,7 @@ Partial Public Class GFSBLL
                     End If
                 Else
                     serialize = New JavaScriptSerializer
-                    response = serialize.Serialize(ToDictionary(ds1))
+                    response = serialize.Serialize(ToDictionary(validds))
                     Me.WriteLog("1111", response, Date.Now.ToString, methodname, responsestring)
                     Return response
                 End If
@@ -210,8 +210,8 @@ Partial Public Class GFSBLL
             responsestring = Preparereqrespstring(methodname, paramvalAry, paramtext)
 
             If Not responsestring = "" Then
-                Dim ds1 As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
-                If ds1.Tables(0).Rows(0)("Error_Code").ToString = "500" And ds1.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
+                Dim validds As DataSet = Checkvalidadmin_imei_1(paramvalAry, paramtext, dtparam)
+                If validds.Tables(0).Rows(0)("Error_Code").ToString = "500" And validds.Tables(0).Rows(0)("Error_Message").ToString = "Sucess" Then
 
                     encDataset = obj.GenericUpdates("100", obj1.Decode(dtparam.Rows(0)("Fund").ToString), obj1.Decode(dtparam.Rows(0)("xmlParams").ToString))
 
@@ -241,7 +241,7 @@ Partial Public Class GFSBLL
                     End If
                 Else
                     serialize = New JavaScriptSerializer
-                    response = serialize.Serialize(ToDictionary(ds1))
+                    response = serialize.Serialize(ToDictionary(validds))
                     Me.WriteLog("1111", response, Date.Now.ToString, methodname, responsestring)
                     Return response
                 End If

@@ -226,12 +226,12 @@ Partial Public Class GFSBLL
         Return DecodedString
     End Function
 
-    Public Function GetConvertedLogin(ByVal Value1 As String) As String
+    Public Function GetConvertedLogin(ByVal value As String) As String
         GetConvertedLogin = String.Empty
         Dim j, k, t
         Dim retStr = ""
-        For k = 1 To Len(Value1)
-            j = Asc(Mid(Value1, k, 1))
+        For k = 1 To Len(value)
+            j = Asc(Mid(value, k, 1))
             t = j Xor &H54    'Bit by Bit XOR operation with 84 (0x54)
             t = t Xor 200     'Bit by Bit XOR operation with 200 (0xc8)
             retStr += Chr(t)  'After these two operations, convert back to a character
